@@ -250,7 +250,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ignoredColumns(1) = "ComputerID"
 
         ' Both the payment and the discount tables are moved only when the discount table exists.
-        Dim isHasDiscount As Boolean = IsTableExist(dbUtil, objCnn, dbTrans, "VSmart_OrderDiscountData")
+        Dim isHasDiscount As Boolean = IsTableExist(dbUtil, objCnn, "VSmart_OrderDiscountData")
 
         'Transfer OrderLoyaltyCardFront To OrderLoyaltyCard
         stage = " Transfer Data From OrderLoyaltyCardFront To OrderLoyaltyCard." & vbLf
