@@ -24,7 +24,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             strLock &= ", OrderSelectPromotionTemp WRITE "
         End If
         If bolHasOtherIncome Then
-            strLock &= ", OrderTransactionOtherIncomeFront WRITE, OrderTransactionOtherIncome WRITE "
+            strLock &= ", OrderTransactionOtherIncomeDetailFront WRITE, OrderTransactionOtherIncomeDetail WRITE "
         End If
         If bolHasDeliveryTransferIn Then
             strLock &= ", Delivery_TransferInTransactionFront WRITE, Delivery_TransferInTransaction WRITE "

@@ -117,6 +117,182 @@ Public Class TransferTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OrdersAddedAfterPayingMoveOnTheSecondTransfer()
+        Using db As New PosDatabase
+            AddShop(db, autoClose:=0)
+            SetProperty(db, 128, "1")
+            AddFrontBill(db, 5)
+
+            Assert.True(Transfer(db, 5))
+            Assert.Equal(2, db.Count("OrderDetail"))
+            Assert.Equal(1, db.Count("OrderTransactionFront"))
+            Assert.Equal(2, db.Count("OrderDetailFront"))
+
+            db.Exec("Insert INTO OrderDetailFront(TransactionID, ComputerID, OrderDetailID, ProductID, Amount) VALUES(5, 1, 3, 11, 2)")
+            Assert.True(Transfer(db, 5))
+            Assert.Equal(3, db.Count("OrderDetail"))
+            Assert.Equal(2D, CDec(db.Scalar("Select Amount From OrderDetail Where OrderDetailID = 3")))
+            Assert.Equal(1, db.Count("OrderTransaction"))
+            Assert.Equal(1, db.Count("PayDetail"))
+            Assert.Equal(0, db.Count("OrderTransactionFront"))
+            Assert.Equal(0, db.Count("OrderDetailFront"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillAlreadyMovedIsLeftAloneWithoutProperty128()
+        Using db As New PosDatabase
+            AddShop(db, autoClose:=0)
+            AddFrontBill(db, 5)
+            db.Exec("Insert INTO OrderTransaction(TransactionID, ComputerID) VALUES(5, 1)")
+
+            Assert.True(Transfer(db, 5))
+            Assert.Equal(0, db.Count("OrderDetail"))
+            Assert.Equal(2, db.Count("OrderDetailFront"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateEntryMovesTheBillUnderTheNextNumber()
+        Using db As New PosDatabase
+            AddShop(db)
+            AddFrontBill(db, 5)
+            db.Exec("Insert INTO OrderTransaction(TransactionID, ComputerID, TransactionNote) VALUES(5, 1, 'older bill'); " &
+                    "Insert INTO MaxTransactionNo(ComputerID, MaxTransactionID) VALUES(1, 2); " &
+                    "Insert INTO HistoryOfPrintBillDetail(TransactionID, ComputerID, PrintDateTime) VALUES(5, 1, '2026-03-17 13:00:00'), (5, 1, '2026-03-16 13:00:00'); " &
+                    "Insert INTO HistoryOfMoveTable(TransactionID, ComputerID, ToTransactionID, ToComputerID, MoveDateTime) VALUES(4, 1, 5, 1, '2026-03-17 12:30:00')")
+
+            Assert.True(Transfer(db, 5))
+
+            Assert.Equal("older bill", db.Scalar("Select TransactionNote From OrderTransaction Where TransactionID = 5"))
+            Assert.Equal("Paid | OldTransactionID = 5, OldComputerID = 1", db.Scalar("Select TransactionNote From OrderTransaction Where TransactionID = 6 AND ComputerID = 1"))
+            Assert.Equal(2, db.Count("OrderDetail", "TransactionID = 6 AND ComputerID = 1"))
+            Assert.Equal(0, db.Count("OrderTransactionFront"))
+            Assert.Equal(6, CInt(db.Scalar("Select MaxTransactionID From MaxTransactionNo Where ComputerID = 1")))
+            Assert.Equal(1, db.Count("HistoryOfPrintBillDetail", "TransactionID = 6 AND PrintDateTime > '2026-03-17'"))
+            Assert.Equal(1, db.Count("HistoryOfPrintBillDetail", "TransactionID = 5 AND PrintDateTime < '2026-03-17'"))
+            Assert.Equal(1, db.Count("HistoryOfMoveTable", "TransactionID = 4 AND ToTransactionID = 6"))
+            Assert.Equal(1, db.Count("ErrorLog", "ErrorDetail LIKE '%Duplicate entry%'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillMissingFromTheFrontTablesIsLoggedAndReportedDone()
+        Using db As New PosDatabase
+            AddShop(db)
+            AddFrontBill(db, 5)
+
+            Assert.True(Transfer(db, 6))
+
+            Assert.Equal(0, db.Count("OrderTransaction"))
+            Assert.Equal(1, db.Count("OrderTransactionFront"))
+            Assert.Equal("Transaction Not Found For TransactionID = 6 ComputerID = 1", db.Scalar("Select ErrorDetail From ErrorLog"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryRowsMoveAndInnerCityDeliveryKeepsItsFrontRows()
+        Using db As New PosDatabase
+            AddShop(db)
+            AddFrontBill(db, 5, saleMode:=3)
+            AddFrontBill(db, 6, saleMode:=3)
+            db.Exec("Insert INTO OrderTransactionDeliveryDetailFront(TransactionID, ComputerID, SourceID) VALUES(5, 1, 2), (6, 1, 1); " &
+                    "Insert INTO Delivery_TransferInTransactionFront(TransactionID, ComputerID, FromShopID) VALUES(5, 1, 9); " &
+                    "Insert INTO Delivery_DispatcherTaskLinkFront(TransactionID, ComputerID, TaskID) VALUES(5, 1, 4)")
+
+            Assert.True(Transfer(db, 5))
+            Assert.True(Transfer(db, 6))
+
+            Assert.Equal(2, db.Count("OrderTransactionDeliveryDetail"))
+            Assert.Equal(1, db.Count("Delivery_TransferInTransaction", "TransactionID = 5 AND FromShopID = 9"))
+            Assert.Equal(1, db.Count("Delivery_DispatcherTaskLink", "TransactionID = 5 AND TaskID = 4"))
+            Assert.Equal(0, db.Count("Delivery_TransferInTransactionFront") + db.Count("Delivery_DispatcherTaskLinkFront"))
+            ' SourceID 1 is inner-city delivery: its header and delivery row stay open.
+            Assert.Equal(6, CInt(db.Scalar("Select TransactionID From OrderTransactionFront")))
+            Assert.Equal(6, CInt(db.Scalar("Select TransactionID From OrderTransactionDeliveryDetailFront")))
+            Assert.Equal(0, db.Count("OrderDetailFront"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FeatureRowsMoveWhenTheirFeatureIsOn()
+        Using db As New PosDatabase
+            AddShop(db)
+            db.Exec("Update ProductLevel Set HasSplitTransactionFeature = 1, HasCheckerSystem = 1")
+            For Each propertyID As Integer In {22, 45, 119, 120}
+                SetProperty(db, propertyID, "1")
+            Next
+            AddFrontBill(db, 5)
+            AddFeatureRows(db)
+
+            Assert.True(Transfer(db, 5))
+
+            Assert.Equal(1, db.Count("SplitOrderTransaction", "SplitTransactionID = 5 AND SplitComputerID = 1"))
+            Assert.Equal(2, db.Count("OrderPrintNoRecord", "TransactionID = 5 AND PrintNo = 3"))
+            Assert.Equal(1, db.Count("OrderPrepaidTopupInfo", "TransactionID = 5"))
+            Assert.Equal(1, db.Count("OrderTransactionOtherIncomeDetail", "TransactionID = 5 AND OtherIncomeID = 8"))
+            Assert.Equal(1, db.Count("OrderLoyaltyCard", "TransactionID = 5 AND CardNo = 'L1'"))
+            Assert.Equal(1, db.Count("VSmart_OrderMaster", "POS_TransactionID = 5"))
+            Assert.Equal(1, db.Count("OrderProcessDetail", "TransactionID = 5 AND OrderDetailID = 2 AND ProcessID = 40"))
+            For Each table As String In {"SplitOrderTransactionFront", "OrderPrintNoRecordFront", "OrderPrepaidTopupInfoFront", "OrderTransactionOtherIncomeDetailFront",
+                                         "OrderSelectPromotionTemp", "OrderLoyaltyCardFront", "VSmart_OrderMasterFront", "OrderProcessDetailFront"}
+                Assert.Equal(0, db.Count(table))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LockedTransferSucceedsWithTheLockedFeaturesOn()
+        Using db As New PosDatabase
+            AddShop(db, isStockAtRealTime:=1)
+            db.Exec("Update ProductLevel Set HasSplitTransactionFeature = 1, HasCheckerSystem = 1")
+            SetProperty(db, 22, "1")
+            SetProperty(db, 45, "1")
+            AddReceipt(db)
+            AddFrontBill(db, 5, saleMode:=3)
+            AddFeatureRows(db)
+            db.Exec("Insert INTO OrderTransactionDeliveryDetailFront(TransactionID, ComputerID, SourceID) VALUES(5, 1, 2); " &
+                    "Insert INTO Delivery_TransferInTransactionFront(TransactionID, ComputerID) VALUES(5, 1); " &
+                    "Insert INTO Delivery_DispatcherTaskLinkFront(TransactionID, ComputerID) VALUES(5, 1)")
+
+            Assert.True(Transfer(db, 5, lockTable:=True))
+
+            Assert.Equal(0, db.Count("ErrorLog"))
+            Assert.Equal(3, db.Count("DocDetail", "DocumentID <> 900"))
+            For Each table As String In {"OrderDetail", "SplitOrderTransaction", "OrderPrintNoRecord", "OrderTransactionOtherIncomeDetail", "OrderProcessDetail"}
+                Assert.NotEqual(0, db.Count(table))
+            Next
+            For Each table As String In {"Delivery_TransferInTransaction", "Delivery_DispatcherTaskLink", "OrderTransactionDeliveryDetail"}
+                Assert.Equal(1, db.Count(table))
+            Next
+            Assert.Equal(0, db.Count("OrderDetailFront") + db.Count("OrderSelectPromotionTemp") + db.Count("OrderTransactionOtherIncomeDetailFront"))
+
+            ' The sale-document lock list, for a receipt of type 8.
+            db.Exec("Update ProductLevel Set IsStockAtRealTime = 2")
+            AddFrontBill(db, 6, docType:=8)
+            Assert.True(Transfer(db, 6, lockTable:=True))
+            Assert.Equal(0, db.Count("ErrorLog"))
+            Assert.Equal(3, db.Count("SaleDocDetailFront", "TransactionID = 6"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Split, print number, top-up, other income, selected promotion, loyalty and order-process
+    ''' rows of bill 5; line 2 is in order process 40.
+    ''' </summary>
+    Private Shared Sub AddFeatureRows(ByVal db As PosDatabase)
+        db.Exec("Insert INTO SplitOrderTransactionFront(SplitTransactionID, SplitComputerID, TransactionID, ComputerID) VALUES(5, 1, 5, 1); " &
+                "Insert INTO OrderPrintNoRecordFront(TransactionID, ComputerID, OrderDetailID, PrintNo) VALUES(5, 1, 1, 3), (5, 1, 2, 3); " &
+                "Insert INTO OrderPrepaidTopupInfoFront(TransactionID, ComputerID, OrderDetailID) VALUES(5, 1, 1); " &
+                "Insert INTO OrderTransactionOtherIncomeDetailFront(TransactionID, ComputerID, OtherIncomeID) VALUES(5, 1, 8); " &
+                "Insert INTO OrderSelectPromotionTemp(TransactionID, ComputerID) VALUES(5, 1); " &
+                "Insert INTO OrderLoyaltyCardFront(TransactionID, ComputerID, CardNo) VALUES(5, 1, 'L1'); " &
+                "Insert INTO VSmart_OrderMasterFront(POS_TransactionID, POS_ComputerID, DataValue) VALUES(5, 1, 'M'); " &
+                "Update OrderDetailFront Set ProcessID = 40 Where TransactionID = 5 AND OrderDetailID = 2; " &
+                "Insert INTO OrderProcessDetailFront(ProcessID, ProductLevelID, OrderDate) VALUES(40, 1, " & SaleDay & ")")
+    End Sub
+
     Private Shared Function Values(ByVal r As DataRow) As Decimal()
         Return Array.ConvertAll(r.ItemArray, Function(v) CDec(v))
     End Function
