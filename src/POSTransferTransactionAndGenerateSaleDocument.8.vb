@@ -87,7 +87,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
                 ' The link is pointed at the new detail row, so the void line is tied to the
                 ' document that holds it.
-                UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, transID, comID, dt1.Rows(a)("OrderDetailID"), saleDocID, saleDocShopID, saleDocDetailID)
+                UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, dt1.Rows(a)("TransactionID"), dt1.Rows(a)("ComputerID"), dt1.Rows(a)("OrderDetailID"), saleDocID, saleDocShopID, saleDocDetailID)
             Next
         Next
 

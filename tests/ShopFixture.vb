@@ -4,7 +4,8 @@ Imports pRoMiSeProgramProperty.ProgramPropertyFunction
 ''' The shop, computer, products, materials and components that several tests share, and a bill
 ''' put into the Front tables as the point-of-sale program leaves it when the bill closes.
 ''' Shop 1 (stock inventory 1) has computer 1. Product 10 uses 2 of material 101 and 0.5 of
-''' material 102; product 11 uses 1 of material 101; set 20 is made of products 10 and 11.
+''' material 102; product 11 uses 1 of material 101; set 20 is made of one each of products 10
+''' and 11.
 ''' </summary>
 Public Module ShopFixture
 
@@ -20,7 +21,7 @@ Public Module ShopFixture
                 "Insert INTO Materials(MaterialID, UnitSmallID) VALUES(101, 1), (102, 1); " &
                 "Insert INTO Products(ProductID, ProductDeptID) VALUES(10, 1), (11, 1), (20, 1); " &
                 "Insert INTO PComponentGroup(PGroupID, ProductID, SaleMode, SetGroupNo, StartDate) VALUES(1, 10, 1, 0, '2020-01-01'), (2, 11, 1, 0, '2020-01-01'), (3, 20, 1, 0, '2020-01-01'); " &
-                "Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(1, 10, 1, 101, 2), (1, 10, 1, 102, 0.5), (2, 11, 1, 101, 1), (3, 20, 1, 101, 3); " &
+                "Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(1, 10, 1, 101, 2), (1, 10, 1, 102, 0.5), (2, 11, 1, 101, 1), (3, 20, 1, 10, 1), (3, 20, 1, 11, 1); " &
                 "Insert INTO DocumentType(DocumentTypeID, ShopID, LangID, ComputerID, MovementInStock, CalculateStandardProfitLoss) VALUES(1, 1, 1, 0, 1, 1)")
     End Sub
 
@@ -29,11 +30,18 @@ Public Module ShopFixture
     ''' 1 of product 11.
     ''' </summary>
     Public Sub AddFrontBill(ByVal db As PosDatabase, ByVal transID As Integer, Optional ByVal docType As Integer = 2, Optional ByVal saleMode As Integer = 1, Optional ByVal statusID As Integer = 2)
-        db.Exec("Insert INTO OrderTransactionFront(TransactionID, ComputerID, ShopID, StockInvID, CloseComputerID, ReceiptID, DocType, SaleMode, TransactionStatusID, OpenTime, SaleDate, TransactionNote) " &
+        AddBill(db, transID, "Front", docType, saleMode, statusID)
+    End Sub
+
+    ''' <summary>
+    ''' The same bill in the permanent tables (suffix "") or in the Front tables ("Front").
+    ''' </summary>
+    Public Sub AddBill(ByVal db As PosDatabase, ByVal transID As Integer, Optional ByVal suffix As String = "", Optional ByVal docType As Integer = 2, Optional ByVal saleMode As Integer = 1, Optional ByVal statusID As Integer = 2)
+        db.Exec("Insert INTO OrderTransaction" & suffix & "(TransactionID, ComputerID, ShopID, StockInvID, CloseComputerID, ReceiptID, DocType, SaleMode, TransactionStatusID, OpenTime, SaleDate, TransactionNote) " &
                 "VALUES(" & transID & ", 1, 1, 1, 1, 1, " & docType & ", " & saleMode & ", " & statusID & ", '2026-03-17 12:00:00', " & SaleDay & ", 'Paid'); " &
-                "Insert INTO OrderDetailFront(TransactionID, ComputerID, OrderDetailID, ProductID, Amount, SaleMode, Price) VALUES(" &
+                "Insert INTO OrderDetail" & suffix & "(TransactionID, ComputerID, OrderDetailID, ProductID, Amount, SaleMode, Price) VALUES(" &
                 transID & ", 1, 1, 10, 3, " & saleMode & ", 50), (" & transID & ", 1, 2, 11, 1, " & saleMode & ", 20); " &
-                "Insert INTO PayDetailFront(TransactionID, ComputerID, PayTypeID) VALUES(" & transID & ", 1, 1)")
+                "Insert INTO PayDetail" & suffix & "(TransactionID, ComputerID, PayTypeID) VALUES(" & transID & ", 1, 1)")
     End Sub
 
     Public Function Properties(ByVal db As PosDatabase) As List(Of ProgramProperty_Data)
