@@ -417,7 +417,7 @@ Friend Class ManageSaleDocument
                 cmpFieldsCase6 = cmpFieldsCase6 & " UNION " & "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailHistory sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 0 Group by sd.MaterialID, sd.UnitID, sd.UnitName "
             End If
 
-            cmpFieldsCase6 = cmpFieldsCase6 & " Order by sd.MaterialID "
+            cmpFieldsCase6 = cmpFieldsCase6 & " Order by MaterialID "
             objRs = dbUtil.List(cmpFieldsCase6, objCnn, objTrans)
 
             If objRs.Rows.Count > 0 Then

@@ -195,9 +195,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         'Get material from MaterialUseInSale
         sql = "Select * From MaterialUseInSale" & posComID & " mus Where mus.StockInvID = " & stockInvID & " AND " & saleDateWhere & " = " & saleDateStr & " AND  mus.CloseComputerID = " & closeComID & " AND mus.UseAmount <> 0 AND  mus.TransactionStatusID IN (" & transStatus & ") AND  mus.OrderStatusID IN (" & orderStatus & ") "
-        If Not isNormalReceipt Then
-            sql &= " AND mus.ReceiptDocType = " & receiptDocTypeID & " "
-        End If
+        sql &= " AND mus.ReceiptDocType = " & receiptDocTypeID & " "
         ' This ordering fixes the sequence in which docDetailIDs are handed out.
         sql &= "Order by mus.TransactionID, mus.ComputerID, mus.OrderDetailID, mus.MaterialID "
         rsTransData = dbUtil.List(sql, objCnn, objTrans)

@@ -212,7 +212,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     Private Shared Function LockTableForTransferSaleDocumentFromFrontToRealTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction) As Integer
         Dim cmdStr As String
         cmdStr = "Lock Table SaleDocumentFront WRITE, SaleDocDetailFront WRITE, " & _
-                 " SaleDocumentHistory WRITE, SaleDetailHistory WRITE"
+                 " SaleDocumentHistory WRITE, SaleDocDetailHistory WRITE, SaleDocumentFront sf WRITE, SaleDocumentHistory sh WRITE"
 
         Return dbUtil.sqlExecute(cmdStr, objCnn, objTrans)
     End Function
