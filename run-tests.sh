@@ -35,4 +35,5 @@ if [ -z "${POS_TEST_DB:-}" ]; then
   export POS_TEST_DB="server=127.0.0.1;port=$(cat "$data/port");user id=root;password=;"
 fi
 
+dotnet build example/TransferExample.vbproj -nologo -v q -p:NoWarn=\"42353,42024,42104,42105,40056,42016,42021,42036,42017,42019,42020,42032\"
 dotnet test tests/TransferTransAndGenSaleDoc.Tests.vbproj -p:NoWarn=\"42353,42024,42104,42105,40056,42016,42021,42036,42017,42019,42020,42032\" "$@"

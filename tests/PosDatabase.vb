@@ -55,7 +55,6 @@ Public Class PosDatabase
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Environment.GetEnvironmentVariable("KEEP_DB") <> "" Then Return
         Using cmd As New MySqlCommand("DROP DATABASE " & name, Cnn)
             cmd.ExecuteNonQuery()
         End Using
