@@ -26,7 +26,7 @@ if [ -z "${POS_TEST_DB:-}" ]; then
     echo "$port" >"$data/port"
     mariadbd --no-defaults --user=root --datadir="$data/db" --socket="$data/sock" --pid-file="$data/pid" \
       --bind-address=127.0.0.1 --port="$port" --lower-case-table-names=1 --sql-mode="" \
-      --log-error="$data/error.log" &
+      --log-error="$data/error.log" </dev/null >"$data/server.out" 2>&1 &
     for _ in $(seq 60); do
       mariadb-admin --no-defaults -h127.0.0.1 -P"$port" -uroot ping >/dev/null 2>&1 && break
       sleep 1
