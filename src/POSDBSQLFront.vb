@@ -59,23 +59,9 @@ Namespace Global.POSDBSQLFront
         ''' there starts after its highest TransactionID in OrderTransaction and OrderTransactionFront.
         ''' </summary>
         Public Shared Function GetNewTransactionID(ByVal dbUtil As CDBUtil, ByVal cnn As MySqlConnection, ByVal comID As Integer) As Integer
-            Dim newID As Integer
-            Using cmd As New MySqlCommand("Select MaxTransactionID From MaxTransactionNo Where ComputerID = @com", cnn)
-                cmd.Parameters.AddWithValue("@com", comID)
-                Dim current As Object = cmd.ExecuteScalar()
-                If current Is Nothing OrElse IsDBNull(current) Then
-                    cmd.CommandText = "Select GREATEST(IFNULL((Select Max(TransactionID) From OrderTransaction Where ComputerID = @com), 0), " &
-                                      "IFNULL((Select Max(TransactionID) From OrderTransactionFront Where ComputerID = @com), 0)) + 1"
-                    newID = CInt(cmd.ExecuteScalar())
-                    cmd.CommandText = "Insert INTO MaxTransactionNo(ComputerID, MaxTransactionID) VALUES(@com, @id)"
-                Else
-                    newID = CInt(current) + 1
-                    cmd.CommandText = "Update MaxTransactionNo Set MaxTransactionID = @id Where ComputerID = @com"
-                End If
-                cmd.Parameters.AddWithValue("@id", newID)
-                cmd.ExecuteNonQuery()
-            End Using
-            Return newID
+            Return NextCounterValue(cnn, Nothing, "MaxTransactionNo", "MaxTransactionID", "ComputerID", comID,
+                                    "Select GREATEST(IFNULL((Select Max(TransactionID) From OrderTransaction Where ComputerID = @key), 0), " &
+                                    "IFNULL((Select Max(TransactionID) From OrderTransactionFront Where ComputerID = @key), 0)) + 1")
         End Function
 
     End Class
@@ -87,24 +73,38 @@ Namespace Global.POSDBSQLFront
         ''' DocumentID in Document.
         ''' </summary>
         Public Shared Function GetNewDocumentID(ByVal dbUtil As CDBUtil, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal headOrBranch As Integer, ByVal shopID As Integer) As Integer
-            Dim newID As Integer
-            Using cmd As New MySqlCommand("Select MaxDocumentID From MaxDocumentID Where ShopID = @shop", cnn, trans)
-                cmd.Parameters.AddWithValue("@shop", shopID)
-                Dim current As Object = cmd.ExecuteScalar()
-                If current Is Nothing OrElse IsDBNull(current) Then
-                    cmd.CommandText = "Select IFNULL(Max(DocumentID), 0) + 1 From Document Where ShopID = @shop"
-                    newID = CInt(cmd.ExecuteScalar())
-                    cmd.CommandText = "Insert INTO MaxDocumentID(ShopID, MaxDocumentID) VALUES(@shop, @id)"
-                Else
-                    newID = CInt(current) + 1
-                    cmd.CommandText = "Update MaxDocumentID Set MaxDocumentID = @id Where ShopID = @shop"
-                End If
-                cmd.Parameters.AddWithValue("@id", newID)
-                cmd.ExecuteNonQuery()
-            End Using
-            Return newID
+            Return NextCounterValue(cnn, trans, "MaxDocumentID", "MaxDocumentID", "ShopID", shopID, "Select IFNULL(Max(DocumentID), 0) + 1 From Document Where ShopID = @key")
         End Function
 
     End Class
+
+    Friend Module CounterTable
+
+        ''' <summary>
+        ''' The next value of a counter row (table, value column, key column and key): the stored
+        ''' value plus one, or, when the key has no row yet, what startSQL gives; the row is written
+        ''' back. startSQL reads the key as @key.
+        ''' </summary>
+        Friend Function NextCounterValue(ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal table As String, ByVal valueColumn As String,
+                                         ByVal keyColumn As String, ByVal key As Integer, ByVal startSQL As String) As Integer
+            Dim newValue As Integer
+            Using cmd As New MySqlCommand("Select " & valueColumn & " From " & table & " Where " & keyColumn & " = @key", cnn, trans)
+                cmd.Parameters.AddWithValue("@key", key)
+                Dim current As Object = cmd.ExecuteScalar()
+                If current Is Nothing OrElse IsDBNull(current) Then
+                    cmd.CommandText = startSQL
+                    newValue = CInt(cmd.ExecuteScalar())
+                    cmd.CommandText = "Insert INTO " & table & "(" & keyColumn & ", " & valueColumn & ") VALUES(@key, @value)"
+                Else
+                    newValue = CInt(current) + 1
+                    cmd.CommandText = "Update " & table & " Set " & valueColumn & " = @value Where " & keyColumn & " = @key"
+                End If
+                cmd.Parameters.AddWithValue("@value", newValue)
+                cmd.ExecuteNonQuery()
+            End Using
+            Return newValue
+        End Function
+
+    End Module
 
 End Namespace
