@@ -218,11 +218,12 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
                 ' This runs before BeginTransaction and is not passed objTran, so its work is not
                 ' part of the rollback below. A failed transfer followed by a retry runs it a
-                ' second time.
+                ' second time. The per-line document is cleared and written again for the whole bill,
+                ' so only the day's summary, which adds, takes just the new lines.
                 PrepareDataForCreateSaleDocumentForOneTransactionForDocument(dbUtil, objCnn, _
                                                                               programPropertyList, transID, comID, _
                                                                               "OrderTransactionFront", "OrderDetailFront", _
-                                                                              orderID, posComID, CDate(dtTransaction.Rows(0).Item("SaleDate")), isSummaryStockAmountInOneDay, _
+                                                                              If(isSummaryStockAmountInOneDay, orderID, ""), posComID, CDate(dtTransaction.Rows(0).Item("SaleDate")), isSummaryStockAmountInOneDay, _
                                                                               reNewOrderProcess)
 
             Case CreateSaleStockType.FromSaleDocument
@@ -234,6 +235,13 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             Case CreateSaleStockType.NotCreate
 
         End Select
+
+        ' After a duplicate entry the work tables are built from the Front keys; they are moved to
+        ' the new keys so the stock steps link and write under the moved bill's number.
+        If createSaleStock <> CreateSaleStockType.NotCreate And (transID <> transferTransID Or comID <> transferTransComID) Then
+            ChangeTransactionIDComputerIDInCreateStockTempTable(dbUtil, objCnn, transID, comID, transferTransID, transferTransComID, posComID, _
+                                                                isSummaryStockAmountInOneDay And createSaleStock = CreateSaleStockType.FromNormalDocument)
+        End If
 
         ' This also runs outside objTran and is skipped for SaleMode 61. It is repeated on a
         ' retry.
@@ -258,7 +266,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' Catch even when lockTable is False.
             If lockTable Then
                 LockTableForTransferFromFrontToRealTable(dbUtil, objCnn, objTran, createSaleStock, CInt(rShopProperty.Item("HasSplitTransactionFeature")), hasSelectPromotionFeature, _
-                                                         hasMultiTopupFeature, hasDeliveryTransferInTransaction, hasDeliveryDispatcherTaskLinkFeature, posComID)
+                                                         hasMultiTopupFeature, hasDeliveryTransferInTransaction, hasDeliveryDispatcherTaskLinkFeature, posComID, hasPrepaidTopupFeature, hasLoyaltyFeature)
             End If
 
 

@@ -3,7 +3,7 @@ Imports pRoMiSeUtil.pRoMiSeUtil
 Imports MySql.Data.MySqlClient
 Imports POSDBSQLFront.POSManageTransaction
 Partial Public Class POSTransferTransactionAndGenerateSaleDocument
-    Private Shared Function LockTableForTransferFromFrontToRealTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal genStockType As CreateSaleStockType, ByVal isSplitTransaction As Integer, ByVal bolManualSelectPromotion As Boolean, ByVal bolHasOtherIncome As Boolean, ByVal bolHasDeliveryTransferIn As Boolean, ByVal bolHasDispatcherTask As Boolean, ByVal posComID As Integer) As Integer
+    Private Shared Function LockTableForTransferFromFrontToRealTable(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal genStockType As CreateSaleStockType, ByVal isSplitTransaction As Integer, ByVal bolManualSelectPromotion As Boolean, ByVal bolHasOtherIncome As Boolean, ByVal bolHasDeliveryTransferIn As Boolean, ByVal bolHasDispatcherTask As Boolean, ByVal posComID As Integer, ByVal bolHasPrepaidTopup As Boolean, ByVal bolHasLoyalty As Boolean) As Integer
         ' Every table the transfer touches must be listed, and again under each alias its queries
         ' use (od, d, dd, mus, m, us, dt, op). MySQL rejects a table, or an alias of it, that is
         ' not named in LOCK TABLES while the locks are held.
@@ -31,6 +31,15 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         End If
         If bolHasDispatcherTask Then
             strLock &= ", Delivery_DispatcherTaskLink WRITE, Delivery_DispatcherTaskLinkFront WRITE "
+        End If
+        If bolHasPrepaidTopup Then
+            strLock &= ", OrderPrepaidTopupInfo WRITE, OrderPrepaidTopupInfoFront WRITE "
+        End If
+        If bolHasLoyalty Then
+            strLock &= ", OrderLoyaltyCard WRITE, OrderLoyaltyCardFront WRITE, VSmart_GenerateDataInfoFront WRITE, VSmart_OrderDetail WRITE, VSmart_OrderDetailFront WRITE, VSmart_OrderMaster WRITE, VSmart_OrderMasterFront WRITE, VSmart_RedeemDetail WRITE, VSmart_RedeemDetailFront WRITE, VSmart_RedeemMaster WRITE, VSmart_RedeemMasterFront WRITE "
+            If IsTableExist(dbUtil, objCnn, "VSmart_OrderDiscountData") Then
+                strLock &= ", VSmart_OrderPaymentData WRITE, VSmart_OrderPaymentDataFront WRITE, VSmart_OrderDiscountData WRITE, VSmart_OrderDiscountDataFront WRITE "
+            End If
         End If
         strLock &= ";"
         ' Returns the result of sqlExecute. Any other genStockType value locks only the order

@@ -141,6 +141,30 @@ Public Class TransferTests
     End Sub
 
     <Fact>
+    Public Sub SecondTransferKeepsEveryLineOfThePerLineStockDocument()
+        Using db As New PosDatabase
+            AddShop(db, isStockAtRealTime:=1, autoClose:=0)
+            SetProperty(db, 128, "1")
+            AddFrontBill(db, 5, docType:=10)
+            Assert.True(Transfer(db, 5))
+            db.Exec("Insert INTO OrderDetailFront(TransactionID, ComputerID, OrderDetailID, ProductID, Amount, SaleMode) VALUES(5, 1, 3, 11, 2, 1)")
+
+            Assert.True(Transfer(db, 5))
+
+            Dim lines As DataTable = db.Rows("Select l.OrderDetailID, dd.ProductID, dd.ProductAmount From DocDetail dd, SaleVoidDocumentOrderDetailLink l, Document d " &
+                                             "Where dd.DocumentID = l.SaleDocID AND dd.ShopID = l.SaleDocShopID AND dd.DocDetailID = l.SaleDocDetailID AND d.DocumentID = dd.DocumentID AND d.DocumentTypeID = 10 " &
+                                             "Order by l.OrderDetailID, dd.ProductID")
+            Assert.Equal(4, lines.Rows.Count)
+            Assert.Equal({1D, 101D, 6D}, Values(lines.Rows(0)))
+            Assert.Equal({1D, 102D, 1.5D}, Values(lines.Rows(1)))
+            Assert.Equal({2D, 101D, 1D}, Values(lines.Rows(2)))
+            Assert.Equal({3D, 101D, 2D}, Values(lines.Rows(3)))
+            Assert.Equal(4, db.Count("DocDetail"))
+            Assert.Equal(4, db.Count("SaleVoidDocumentOrderDetailLink"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BillAlreadyMovedIsLeftAloneWithoutProperty128()
         Using db As New PosDatabase
             AddShop(db, autoClose:=0)
@@ -174,6 +198,24 @@ Public Class TransferTests
             Assert.Equal(1, db.Count("HistoryOfPrintBillDetail", "TransactionID = 5 AND PrintDateTime < '2026-03-17'"))
             Assert.Equal(1, db.Count("HistoryOfMoveTable", "TransactionID = 4 AND ToTransactionID = 6"))
             Assert.Equal(1, db.Count("ErrorLog", "ErrorDetail LIKE '%Duplicate entry%'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateEntryLinksTheStockLinesUnderTheNextNumber()
+        Using db As New PosDatabase
+            AddShop(db, isStockAtRealTime:=1)
+            AddFrontBill(db, 5)
+            Assert.True(Transfer(db, 5))
+            AddFrontBill(db, 5)
+
+            Assert.True(Transfer(db, 5))
+
+            Assert.Equal(6, CInt(db.Scalar("Select Max(TransactionID) From OrderTransaction")))
+            For Each transID As Integer In {5, 6}
+                Assert.Equal(3, db.Count("SaleVoidDocumentOrderDetailLink l, DocDetail dd", "l.TransactionID = " & transID & " AND dd.DocumentID = l.SaleDocID AND dd.ShopID = l.SaleDocShopID AND dd.DocDetailID = l.SaleDocDetailID"))
+            Next
+            Assert.Equal(6, db.Count("DocDetail"))
         End Using
     End Sub
 
@@ -247,8 +289,9 @@ Public Class TransferTests
         Using db As New PosDatabase
             AddShop(db, isStockAtRealTime:=1)
             db.Exec("Update ProductLevel Set HasSplitTransactionFeature = 1, HasCheckerSystem = 1")
-            SetProperty(db, 22, "1")
-            SetProperty(db, 45, "1")
+            For Each propertyID As Integer In {22, 45, 119, 120}
+                SetProperty(db, propertyID, "1")
+            Next
             AddReceipt(db)
             AddFrontBill(db, 5, saleMode:=3)
             AddFeatureRows(db)
@@ -260,13 +303,15 @@ Public Class TransferTests
 
             Assert.Equal(0, db.Count("ErrorLog"))
             Assert.Equal(3, db.Count("DocDetail", "DocumentID <> 900"))
-            For Each table As String In {"OrderDetail", "SplitOrderTransaction", "OrderPrintNoRecord", "OrderTransactionOtherIncomeDetail", "OrderProcessDetail"}
+            For Each table As String In {"OrderDetail", "SplitOrderTransaction", "OrderPrintNoRecord", "OrderTransactionOtherIncomeDetail", "OrderProcessDetail", "OrderPrepaidTopupInfo", "OrderLoyaltyCard", "VSmart_OrderMaster"}
                 Assert.NotEqual(0, db.Count(table))
             Next
             For Each table As String In {"Delivery_TransferInTransaction", "Delivery_DispatcherTaskLink", "OrderTransactionDeliveryDetail"}
                 Assert.Equal(1, db.Count(table))
             Next
-            Assert.Equal(0, db.Count("OrderDetailFront") + db.Count("OrderSelectPromotionTemp") + db.Count("OrderTransactionOtherIncomeDetailFront"))
+            For Each table As String In {"OrderDetailFront", "OrderSelectPromotionTemp", "OrderTransactionOtherIncomeDetailFront", "OrderPrepaidTopupInfoFront", "OrderLoyaltyCardFront", "VSmart_OrderMasterFront"}
+                Assert.Equal(0, db.Count(table))
+            Next
 
             ' The sale-document lock list, for a receipt of type 8.
             db.Exec("Update ProductLevel Set IsStockAtRealTime = 2")
