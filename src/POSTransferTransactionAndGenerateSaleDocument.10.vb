@@ -323,7 +323,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Call ManageSaleDocument.AddOrRetrieveDocumentIDDocShopID(dbUtil, objCnn, objTrans, headOrBranch, rsTrans.Rows(0)("StockInvID"), voidDocumentTypeID, voidDate, rsTrans.Rows(0)("CloseComputerID"), staffID, updateDateTime, docID, shopID, True, "")
 
         'Copy item from SaleDocumentOrderLink (SaleDocID and SaleDetailID)
-        sql = "Select svo.TransactionID, svo.ComputerID, svo.OrderDetailID, " & _
+        sql = "Select svo.TransactionID, svo.ComputerID, svo.OrderDetailID, svo.SaleDocID, svo.SaleDocShopID, svo.SaleDocDetailID, " & _
                     "dd.ProductID as MaterialID, " & _
                     " dd.ProductAmount as MaterialAmount, dd.ProductUnit, dd.UnitName, dd.UnitSmallAmount, dd.UnitID, " & _
                     " dd.ProductPricePerUnit as PricePerUnit, dd.ProductNetPrice as NetPrice " & _
@@ -344,7 +344,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ManageSaleDocument.InsertSaleDocDetailFront(dbUtil, objCnn, objTrans, docID, shopID, docDetailID, rsOrder.Rows(iPos)("TransactionID"), rsOrder.Rows(iPos)("ComputerID"), rsOrder.Rows(iPos)("OrderDetailID"), rsOrder.Rows(iPos)("MaterialID"), rsOrder.Rows(iPos)("ProductUnit"), rsOrder.Rows(iPos)("UnitName"), rsOrder.Rows(iPos)("UnitSmallAmount"), rsOrder.Rows(iPos)("PricePerUnit"), rsOrder.Rows(iPos)("NetPrice"))
 
             ' Each new void line is linked back to its order detail.
-            UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, transID, comID, rsOrder.Rows(iPos)("OrderDetailID"), docID, shopID, docDetailID)
+            UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, transID, comID, rsOrder.Rows(iPos)("OrderDetailID"), docID, shopID, docDetailID, _
+                                      rsOrder.Rows(iPos)("SaleDocID"), rsOrder.Rows(iPos)("SaleDocShopID"), rsOrder.Rows(iPos)("SaleDocDetailID"))
         Next iPos
 
         CreateVoidAmountAndPriceForStockDocumentOtherReceiptForSaleDocument = 0

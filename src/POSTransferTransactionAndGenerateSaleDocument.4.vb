@@ -324,13 +324,15 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     End Sub
 
     ''' <summary>
-    ''' Records the void document detail for one order line. Any non-zero void column makes the
-    ''' row count as voided in DeleteExistVoidOrderDetailLinkForThisTransaction.
+    ''' Records the void document detail for one link row, the one of the given sale line. Any
+    ''' non-zero void column makes the row count as voided in
+    ''' DeleteExistVoidOrderDetailLinkForThisTransaction.
     ''' </summary>
     Private Shared Function UpdateVoidOrderDetailLink(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, _
                                                       ByVal transID As Integer, _
                                                 ByVal comID As Integer, ByVal orderDetailID As Integer, ByVal voidDocID As Integer, _
-                                                ByVal voidDocShopID As Integer, ByVal voidDocDetailID As Integer) As Integer
+                                                ByVal voidDocShopID As Integer, ByVal voidDocDetailID As Integer, _
+                                                ByVal saleDocID As Integer, ByVal saleDocShopID As Integer, ByVal saleDocDetailID As Integer) As Integer
 
         Dim strSQL As String
         Dim transferCount As Integer
@@ -340,7 +342,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                  ", VoidDocDetailID = " & voidDocDetailID & _
                  " Where TransactionID = " & transID & _
                     " AND ComputerID = " & comID & _
-                    " AND  OrderDetailID = " & orderDetailID
+                    " AND  OrderDetailID = " & orderDetailID & _
+                    " AND SaleDocID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID & " AND SaleDocDetailID = " & saleDocDetailID
 
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         Return transferCount

@@ -72,7 +72,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                                                                      staffID, updateDateTime, saleDocID, saleDocShopID, False, transactionUDDID)
             ' Material, amount, unit and price come from the DocDetail row the void link points
             ' to, so a void carries the same values as the sale line it reverses.
-            sql = "Select svo.TransactionID, svo.ComputerID, svo.OrderDetailID, dd.ProductID as MaterialID,  dd.ProductAmount as MaterialAmount, dd.ProductUnit, dd.UnitName, dd.UnitSmallAmount, dd.UnitID,  dd.ProductPricePerUnit as PricePerUnit, dd.ProductNetPrice as NetPrice From " & _
+            sql = "Select svo.TransactionID, svo.ComputerID, svo.OrderDetailID, svo.SaleDocID, svo.SaleDocShopID, svo.SaleDocDetailID, dd.ProductID as MaterialID,  dd.ProductAmount as MaterialAmount, dd.ProductUnit, dd.UnitName, dd.UnitSmallAmount, dd.UnitID,  dd.ProductPricePerUnit as PricePerUnit, dd.ProductNetPrice as NetPrice From " & _
                "SaleVoidDocumentOrderDetailLink svo, SelectTransactionForVoid" & posComID & " st, DocDetail dd " & _
                "Where svo.TransactionID = st.TransactionID AND svo.ComputerID = st.ComputerID AND " & _
                " dd.DocumentID = svo.SaleDocID AND dd.ShopID = svo.SaleDocShopID AND " & _
@@ -87,7 +87,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
                 ' The link is pointed at the new detail row, so the void line is tied to the
                 ' document that holds it.
-                UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, dt1.Rows(a)("TransactionID"), dt1.Rows(a)("ComputerID"), dt1.Rows(a)("OrderDetailID"), saleDocID, saleDocShopID, saleDocDetailID)
+                UpdateVoidOrderDetailLink(dbUtil, objCnn, objTrans, dt1.Rows(a)("TransactionID"), dt1.Rows(a)("ComputerID"), dt1.Rows(a)("OrderDetailID"), saleDocID, saleDocShopID, saleDocDetailID, _
+                                          dt1.Rows(a)("SaleDocID"), dt1.Rows(a)("SaleDocShopID"), dt1.Rows(a)("SaleDocDetailID"))
             Next
         Next
 

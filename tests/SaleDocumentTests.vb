@@ -119,18 +119,20 @@ Public Class SaleDocumentTests
             AddOtherReceiptType(db)
             AddBill(db, 7, docType:=50, statusID:=11)
             AddBill(db, 8, docType:=50, statusID:=11)
-            db.Exec("Delete From ProductComponent Where MaterialID = 102")
             T.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForSaleDocument(db.DbUtil, db.Cnn, 1, SaleDate, 1)
             T.CreateSaleStockMaterialForSaleDocument(db.DbUtil, db.Cnn, Nothing, 0, "OrderTransaction", 7, 1, TransferTime, True, False)
 
             T.CreateVoidAmountAndPriceForStockDocumentOtherReceiptForSaleDocument(db.DbUtil, db.Cnn, Nothing, 7, 1, SaleDate.AddDays(1), 7, 1, TransferTime)
-            Assert.Equal("7:1:101=6@10 7:2:101=1@10", SaleLines(db, 51, "'2026-03-18'"))
-            Assert.Equal(2, CInt(db.Scalar("Select Count(*) From SaleVoidDocumentOrderDetailLink l, SaleDocumentFront s Where l.VoidDocID = s.SaleDocumentID AND s.DocumentTypeID = 51 AND l.TransactionID = 7")))
+            Assert.Equal("7:1:101=6@10 7:1:102=1.5@0 7:2:101=1@10", SaleLines(db, 51, "'2026-03-18'"))
+            Assert.Equal(3, CInt(db.Scalar("Select Count(*) From SaleVoidDocumentOrderDetailLink l, SaleDocumentFront s Where l.VoidDocID = s.SaleDocumentID AND s.DocumentTypeID = 51 AND l.TransactionID = 7")))
             Assert.Equal(0, db.Count("SaleVoidDocumentOrderDetailLink", "TransactionID = 8 AND VoidDocID <> 0"))
 
-            ' Voiding again replaces the earlier void lines.
+            ' Voiding again replaces the earlier void lines; each link points at its own sale line's copy.
             T.CreateVoidAmountAndPriceForStockDocumentOtherReceiptForSaleDocument(db.DbUtil, db.Cnn, Nothing, 0, 7, 1, SaleDate.AddDays(1), 7, 1, TransferTime)
-            Assert.Equal("7:1:101=6@10 7:2:101=1@10", SaleLines(db, 51, "'2026-03-18'"))
+            Assert.Equal("7:1:101=6@10 7:1:102=1.5@0 7:2:101=1@10", SaleLines(db, 51, "'2026-03-18'"))
+            Assert.Equal(3, CInt(db.Scalar("Select Count(*) From SaleVoidDocumentOrderDetailLink l, DocDetail s, DocDetail v Where l.TransactionID = 7 AND " &
+                                           "s.DocumentID = l.SaleDocID AND s.ShopID = l.SaleDocShopID AND s.DocDetailID = l.SaleDocDetailID AND " &
+                                           "v.DocumentID = l.VoidDocID AND v.ShopID = l.VoidDocShopID AND v.DocDetailID = l.VoidDocDetailID AND v.ProductID = s.ProductID")))
         End Using
     End Sub
 

@@ -162,22 +162,20 @@ Public Class StockDocumentTests
     Public Sub VoidedBillsLinkedSaleLinesAreCopiedIntoTheVoidDocument()
         Using db As New PosDatabase
             AddShop(db)
-            ' One material a line: a void link is found by its order line alone.
-            db.Exec("Delete From ProductComponent Where MaterialID = 102")
             AddReceipt(db)
             AddBill(db, 5)
             AddBill(db, 6)
             T.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForDocument(db.DbUtil, db.Cnn, 1, 2, SaleDate, 1, "2", "1")
             T.CreateSaleStockMaterialForDocument(db.DbUtil, db.Cnn, Nothing, "OrderTransaction", 2, 7, 1, False, TransferTime)
             T.CreateAmountAndPriceMaterialDocDetailFromVoid(db.DbUtil, db.Cnn, Nothing, 5, 1, 1, 1, "OrderTransaction", "OrderDetail", 2, 3, SaleDate, 7, 1, "2", "1", TransferTime)
-            Assert.Equal("1:101=6@10/3 2:101=1@10/3", VoidLines(db, 5))
+            Assert.Equal("1:101=6@10/3 1:102=1.5@0/3 2:101=1@10/3", VoidLines(db, 5))
             Assert.Equal("", VoidLines(db, 6))
 
             ' The day form voids every bill of the shop's day; bill 5's earlier void lines go first.
             T.CreateAmountAndPriceMaterialDocDetailFromVoid(db.DbUtil, db.Cnn, Nothing, 0, -1, -1, 1, 1, "", "OrderTransaction", "OrderDetail", 2, 3, SaleDate, 7, 1, "2", "1", TransferTime)
-            Assert.Equal("1:101=6@10/3 2:101=1@10/3", VoidLines(db, 5))
-            Assert.Equal("1:101=6@10/3 2:101=1@10/3", VoidLines(db, 6))
-            Assert.Equal(4, db.Count("DocDetail", "DocumentID IN (Select DocumentID From Document Where DocumentTypeID = 3)"))
+            Assert.Equal("1:101=6@10/3 1:102=1.5@0/3 2:101=1@10/3", VoidLines(db, 5))
+            Assert.Equal("1:101=6@10/3 1:102=1.5@0/3 2:101=1@10/3", VoidLines(db, 6))
+            Assert.Equal(6, db.Count("DocDetail", "DocumentID IN (Select DocumentID From Document Where DocumentTypeID = 3)"))
         End Using
     End Sub
 
