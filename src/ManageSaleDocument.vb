@@ -414,7 +414,7 @@ Friend Class ManageSaleDocument
             cmpFieldsCase6 = "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailFront sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 1 Group by sd.MaterialID, sd.UnitID, sd.UnitName "
 
             If hasHistoryDoc = True Then
-                cmpFieldsCase6 = cmpFieldsCase6 & " UNION " & "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailHistory sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 0 Group by sd.MaterialID, sd.UnitID, sd.UnitName "
+                cmpFieldsCase6 = "Select MaterialID, UnitID, UnitName, Sum(UseAmount) as UseAmount, Sum(NetPrice) as NetPrice From (" & cmpFieldsCase6 & " UNION ALL " & "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailHistory sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 0 Group by sd.MaterialID, sd.UnitID, sd.UnitName ) u Group by MaterialID, UnitID, UnitName "
             End If
 
             cmpFieldsCase6 = cmpFieldsCase6 & " Order by MaterialID "

@@ -67,7 +67,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             strSQL = "Delete From OrderTransactionOtherIncomeDetail Where TransactionID = " & transID & " AND ComputerID = " & comID
             logErrorStr = "Try To Delete Exist Data In OrderTransactionOtherIncomeDetail For TransactionID = " & transID & " AND ComputerID = " & comID
         ElseIf transferStageNo = TRANSFERSTAGE_SPLITORDERTRANSACTION Then
-            strSQL = "Delete From SplitOrderTransaction Where TransactionID = " & transID & " AND ComputerID = " & comID
+            strSQL = "Delete From SplitOrderTransaction Where SplitTransactionID = " & transID & " AND SplitComputerID = " & comID
             logErrorStr = "Try To Delete Exist Data In SplitOrderTransaction For TransactionID = " & transID & " AND ComputerID = " & comID
         ElseIf transferStageNo = TRANSFERSTAGE_ORDERPRINTNORECORD Then
             strSQL = "Delete From OrderPrintNoRecord Where TransactionID = " & transID & " AND ComputerID = " & comID

@@ -137,7 +137,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
     ''' <summary>
     ''' Same as the single-transaction version, but for every transaction of one shop on one sale
-    ''' date. SaleMode is not copied here.
+    ''' date.
     ''' </summary>
     Private Shared Function CreateTransactionDetailForCalculateStockForOneDayOneShopForSaleDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal shopID As Integer, ByVal saleDate As Date, ByVal posComID As Integer, ByVal usingInvFromPrinter As Boolean) As Integer
         Dim str As String
@@ -150,10 +150,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
                     "(TransactionID, ComputerID, OrderDetailID, " & _
                     " TransactionStatusID, OrderStatusID, ReceiptDocType, ProductID, Amount, ProductSetType, " & _
-                    " StockInvID, ShopID, SaleDate, VoidDate, CloseComputerID) " & _
+                    " StockInvID, ShopID, SaleMode, SaleDate, VoidDate, CloseComputerID) " & _
                     "Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, ot.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
                     orderDetailTableName & " od " & _
                     "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
                     " ot.SaleDate = " & FormatDateForMySQL(saleDate) & " AND ot.ShopID = " & shopID & str
@@ -161,10 +161,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
                     "(TransactionID, ComputerID, OrderDetailID, " & _
                     " TransactionStatusID, OrderStatusID, ReceiptDocType, ProductID, Amount, ProductSetType, " & _
-                    " StockInvID, ShopID, SaleDate, VoidDate, CloseComputerID) " & _
+                    " StockInvID, ShopID, SaleMode, SaleDate, VoidDate, CloseComputerID) " & _
                     "Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, pz.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
                     orderDetailTableName & " od, TableNo t, PrinterByTableZone pz " & _
                     "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
                     " ot.SaleDate = " & FormatDateForMySQL(saleDate) & " AND " & _
@@ -172,7 +172,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                     " t.ZoneID = pz.ZoneID AND pz.StockInvID <> 0 " & str & _
                     " UNION Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, ot.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot JOIN " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot JOIN " & _
                     orderDetailTableName & " od " & _
                     " ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                     " LEFT OUTER JOIN TableNo t ON od.OrderTableID = t.TableID " & _
@@ -199,10 +199,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
                     "(TransactionID, ComputerID, OrderDetailID, " & _
                     " TransactionStatusID, OrderStatusID, ReceiptDocType, ProductID, Amount, ProductSetType, " & _
-                    " StockInvID, ShopID, SaleDate, VoidDate, CloseComputerID) " & _
+                    " StockInvID, ShopID, SaleMode, SaleDate, VoidDate, CloseComputerID) " & _
                     "Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, ot.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
                     orderDetailTableName & " od " & _
                     "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
                     " ot.AlreadyCalculateStock = 0 AND ot.SaleDate = " & FormatDateForMySQL(saleDate) & str
@@ -210,10 +210,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
                     "(TransactionID, ComputerID, OrderDetailID, " & _
                     " TransactionStatusID, OrderStatusID, ReceiptDocType, ProductID, Amount, ProductSetType, " & _
-                    " StockInvID, ShopID, SaleDate, VoidDate, CloseComputerID) " & _
+                    " StockInvID, ShopID, SaleMode, SaleDate, VoidDate, CloseComputerID) " & _
                     "Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, pz.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot, " & _
                     orderDetailTableName & " od, " & _
                     " TableNo t, PrinterByTableZone pz " & _
                     "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
@@ -222,7 +222,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                     " pz.StockInvID <> 0 " & str & _
                     " UNION Select od.TransactionID, od.ComputerID, od.OrderDetailID, ot.TransactionStatusID, " & _
                     " od.OrderStatusID, ot.DocType, od.ProductID, od.Amount, od.ProductSetType, ot.StockInvID, " & _
-                    " ot.ShopID, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot JOIN " & _
+                    " ot.ShopID, od.SaleMode, ot.SaleDate, ot.VoidTime, ot.CloseComputerID From " & transactionTableName & " ot JOIN " & _
                     orderDetailTableName & " od " & _
                     " ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                     " LEFT OUTER JOIN TableNo t ON od.OrderTableID = t.TableID " & _

@@ -6,7 +6,7 @@ Public Class FrontTransferTests
     Private Shared ReadOnly StageTables As New Dictionary(Of Integer, String()) From {
         {2, {"OrderDetail"}}, {3, {"OrderDiscountDetail"}}, {4, {"PayDetail"}}, {5, {"PayByVoucher"}}, {6, {"OrderPromotionDiscountDetail"}},
         {7, {"OrderProductLinkDetail", "OrderSpaProductSetLinkDetail"}}, {8, {"OrderBookRecord"}}, {9, {"OrderStaffDetail"}},
-        {10, {"OrderTransactionOtherIncomeDetail"}}, {11, {"SplitOrderTransaction"}}, {12, {"OrderPrintNoRecord"}}, {13, {"OrderCreateCouponVoucher"}},
+        {10, {"OrderTransactionOtherIncomeDetail"}}, {12, {"OrderPrintNoRecord"}}, {13, {"OrderCreateCouponVoucher"}},
         {14, {"OrderProcessDetail"}}, {15, {"OrderTransactionDeliveryDetail"}}, {16, {"OrderCommentDetail", "OrderCommentWithPriceDetail"}}, {17, {"OrderPrepaidTopupInfo"}}}
 
     <Fact>
@@ -25,6 +25,16 @@ Public Class FrontTransferTests
                 Next
             Next
             Assert.Equal(StageTables.Count, db.Count("ErrorLog", "ErrorDetail LIKE 'Try To Delete Exist Data In %For TransactionID = 5 AND ComputerID = 1'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClearingTheSplitStageDeletesTheRowsWhereTheBillIsTheSplit()
+        Using db As New PosDatabase
+            db.Exec("Insert INTO SplitOrderTransaction(SplitTransactionID, SplitComputerID, TransactionID, ComputerID) VALUES(21, 2, 20, 2), (23, 2, 21, 2)")
+            POSTransferTransactionAndGenerateSaleDocument.ClearDuplicateOrderDataForThisTransaction(db.DbUtil, db.Cnn, 21, 2, 11, TransferTime)
+            Assert.Equal(23, CInt(db.Scalar("Select SplitTransactionID From SplitOrderTransaction")))
+            Assert.Equal(1, db.Count("SplitOrderTransaction"))
         End Using
     End Sub
 

@@ -64,6 +64,19 @@ Public Class SaleDocumentTests
     End Sub
 
     <Fact>
+    Public Sub DayCallsTakeEachLinesSaleMode()
+        Using db As New PosDatabase
+            AddShop(db)
+            AddBill(db, 5, docType:=8, saleMode:=2)
+            db.Exec("Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(2, 11, 2, 101, 1), (2, 11, 2, 102, 5)")
+            T.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForSaleDocument(db.DbUtil, db.Cnn, 1, SaleDate, 1)
+            Assert.Equal(5D, CDec(db.Scalar("Select UseAmount From MaterialUseInSale1 Where OrderDetailID = 2 AND MaterialID = 102")))
+            T.PrepareDataForCreateSaleDocumentForNotCalculateStockForSaleDocument(db.DbUtil, db.Cnn, "OrderTransaction", "OrderDetail", 1, SaleDate, 1)
+            Assert.Equal(5D, CDec(db.Scalar("Select UseAmount From MaterialUseInSale1 Where OrderDetailID = 2 AND MaterialID = 102")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub VoidsGoIntoTheirTypeOnTheBusinessDayOfTheVoid()
         Using db As New PosDatabase
             AddShop(db)
@@ -171,6 +184,16 @@ Public Class SaleDocumentTests
             Dim log As DataRow = Row(db, "Select * From SaleDocumentSummaryLog")
             Assert.Equal({1, 0}, {CInt(log("LogID")), CInt(log("IsFromLastSaleDate"))})
             Assert.Equal({SaleDate, SaleDate.AddDays(1)}, {CDate(log("StartDocumentDate")), CDate(log("EndDocumentDate"))})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SummaryAddsAMaterialsFrontAndHistoryAmounts()
+        Using db As New PosDatabase
+            AddComputerSaleDocuments(db)
+            db.Exec("Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID, MaterialID, UseSmallAmount, UnitName, UnitID, MaterialNetPrice) VALUES(1, 1, 2, 103, 4, 'g', 1, 10)")
+            T.GenerateSummarySaleDocumentFromBetweenDate(db.DbUtil, db.Cnn, Nothing, 0, 1, SaleDate.AddDays(1), SaleDate, 7, 1, TransferTime)
+            Assert.Equal("1:101=5@11.2=56 2:102=0@0=5 3:103=8@2.5=20", SummaryLines(db, 20, "'2026-03-17'"))
         End Using
     End Sub
 
