@@ -130,15 +130,15 @@ Friend Class ManageSaleDocument
     End Function
 
     ''' <summary>
-    ''' Text values pass through ReplaceSuitableStringForSQL. Numeric values are spliced in as they
-    ''' are.
+    ''' Text values pass through ReplaceSuitableStringForSQL. Numeric values are spliced in with a
+    ''' point as the decimal separator, whatever the machine's culture.
     ''' </summary>
     Friend Shared Function InsertSaleDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, ByVal materialID As Integer, ByVal materialUnitSmallID As Integer, ByVal materialAmount As Decimal, ByVal unitName As String, ByVal unitSmallAmount As Decimal, ByVal unitID As Integer, ByVal pricePerUnit As Decimal, ByVal netPrice As Decimal) As Integer
         Dim retInsertSaleDocDetail As Integer
         Dim cmpFieldsCase2 As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
-        cmpFieldsCase2 = "Insert INTO DocDetail(DocumentID, ShopID, DocDetailID, ProductID, ProductUnit, ProductAmount, " & " UnitName, UnitSmallAmount, UnitID, ProductPricePerUnit, ProductNetPrice)VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount & ", '" & reUnitName & "', " & unitSmallAmount & "," & unitID & "," & pricePerUnit & ", " & netPrice & ") "
+        cmpFieldsCase2 = "Insert INTO DocDetail(DocumentID, ShopID, DocDetailID, ProductID, ProductUnit, ProductAmount, " & " UnitName, UnitSmallAmount, UnitID, ProductPricePerUnit, ProductNetPrice)VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & "," & unitID & "," & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ") "
         dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
         Return retInsertSaleDocDetail
     End Function
@@ -151,7 +151,7 @@ Friend Class ManageSaleDocument
         Dim cmpFieldsCase3 As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
-        cmpFieldsCase3 = "Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID,  TransactionID, ComputerID, OrderDetailID, MaterialID, UseSmallAmount, UnitName,  UnitID, MaterialPricePerUnit, MaterialNetPrice) VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & transID & ", " & transComID & ", " & orderDetailID & ", " & materialID & ", " & unitSmallAmount & ", '" & reUnitName & "', " & materialUnitSmallID & ", " & pricePerUnit & ", " & netPrice & ")"
+        cmpFieldsCase3 = "Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID,  TransactionID, ComputerID, OrderDetailID, MaterialID, UseSmallAmount, UnitName,  UnitID, MaterialPricePerUnit, MaterialNetPrice) VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & transID & ", " & transComID & ", " & orderDetailID & ", " & materialID & ", " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & materialUnitSmallID & ", " & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
         dbUtil.sqlExecute(cmpFieldsCase3, objCnn, objTrans)
 
         Return retInsertSaleDocDetailFront
@@ -183,7 +183,7 @@ Friend Class ManageSaleDocument
     Friend Shared Function UpdateSaleMaterialDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal materialID As Integer, ByVal materialAmount As Decimal, ByVal unitSmallAmount As Decimal) As Integer
         Dim retUpdateSaleMaterialDocDetail As Integer
         Dim cmpFieldsCaseAllTmpMat As String
-        cmpFieldsCaseAllTmpMat = " Update DocDetail  Set ProductAmount = ProductAmount + " & materialAmount & ",  " & " UnitSmallAmount = UnitSmallAmount + " & unitSmallAmount & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND  " & " ProductID = " & materialID
+        cmpFieldsCaseAllTmpMat = " Update DocDetail  Set ProductAmount = ProductAmount + " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ",  " & " UnitSmallAmount = UnitSmallAmount + " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND  " & " ProductID = " & materialID
         dbUtil.sqlExecute(cmpFieldsCaseAllTmpMat, objCnn, objTrans)
         Return retUpdateSaleMaterialDocDetail
     End Function
@@ -328,11 +328,11 @@ Friend Class ManageSaleDocument
 
         ' The temp table name carries posComID, so each terminal works in its own table. It is
         ' dropped first to clear rows left by an earlier run that stopped before the drop at the
-        ' end.
-        cmpFieldsCase5 = "Drop Table If Exists SelectEachComputerDocTemp" & posComID & "; "
+        ' end. As a temporary table it commits nothing, so the caller's transaction stays whole.
+        cmpFieldsCase5 = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
         dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
 
-        cmpFieldsCase5 = "Create Table If Not Exists SelectEachComputerDocTemp" & posComID & " (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentTypeID int NOT NULL, " & " ProductLevelID int NOT NULL, FromComputerID int NOT NULL, IsFromFront tinyint); "
+        cmpFieldsCase5 = "Create Temporary Table If Not Exists SelectEachComputerDocTemp" & posComID & " (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentTypeID int NOT NULL, " & " ProductLevelID int NOT NULL, FromComputerID int NOT NULL, IsFromFront tinyint); "
         dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
 
         cmpFieldsCase5 = "Insert INTO SelectEachComputerDocTemp" & posComID & "(DocumentID, ShopID, DocumentTypeID, " & " ProductLevelID, FromComputerID, IsFromFront) Select SaleDocumentID, SaleDocShopID, DocumentTypeID, ProductLevelID, SaleFromComputerID, 1 From SaleDocumentFront Where DocumentTypeID IN (" & materialGroupLevels & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
@@ -460,7 +460,7 @@ Friend Class ManageSaleDocument
 
         ' The temp table is dropped only when the run reaches this point. Otherwise the drop at
         ' the start of the next run clears it.
-        cmpFieldsCase1 = "Drop Table If Exists SelectEachComputerDocTemp" & posComID & "; "
+        cmpFieldsCase1 = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
         dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
 
         Return retCombineEachComputerSaleDocumentIntoOneShopSaleDocument

@@ -517,6 +517,14 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' excluded columns change for this step only.
             If rShopProperty.Item("HasSplitTransactionFeature") = 1 Then
 
+                If transferType = TransferTransactionType.ForAddOrderAfterPaidTransactionSecondTime Then
+                    lastTransferTableName = "Delete SplitOrderTransaction For Transfer SecondTime"
+                    strSQL = "Delete From SplitOrderTransaction Where " & _
+                               "SplitTransactionID = " & transID & " AND " & _
+                               "SplitComputerID = " & comID
+                    dbUtil.sqlExecute(strSQL, objCnn, objTran)
+                End If
+
                 ReDim arrFeild(1)
 
                 arrFeild(0) = "SplitTransactionID"

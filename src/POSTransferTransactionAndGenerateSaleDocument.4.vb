@@ -232,10 +232,11 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' must therefore have these columns.
         allColumnSQL = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, dbTrans, _
                                                             "OrderSpaProductSetLinkDetail", exceptColumn, False)
-        ' Copies all link rows of the transaction, not only those of deposit lines. Only
-        ' deposit-line rows are deleted from the front table below.
+        ' Copies the link rows of deposit lines only, the same rows that are deleted from the
+        ' front table below.
         strSQL = "INSERT INTO DepositOrderProductLinkDetail(" & allColumnSQL & ") SELECT " & allColumnSQL & " FROM OrderProductSetLinkDetailFront" & _
-                 " Where TransactionID = " & transID & " AND ComputerID = " & comID
+                 " Where TransactionID = " & transID & " AND ComputerID = " & comID & _
+                 " AND OrderDetailID IN (Select OrderDetailID From OrderDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & " AND OrderStatusID < 0)"
 
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
@@ -243,7 +244,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         allColumnSQL = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, dbTrans, _
                                                             "OrderPromotionDiscountDetailFront", exceptColumn, False)
         strSQL = "INSERT INTO DepositOrderPromotionDiscountDetail(" & allColumnSQL & ") SELECT " & allColumnSQL & " FROM OrderPromotionDiscountDetailFront" & _
-                 " Where TransactionID = " & transID & " AND ComputerID = " & comID
+                 " Where TransactionID = " & transID & " AND ComputerID = " & comID & _
+                 " AND OrderDetailID IN (Select OrderDetailID From OrderDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & " AND OrderStatusID < 0)"
 
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
@@ -252,7 +254,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                  " ProductCode, Amount, ProductSetType, ShopID, CommentForOrderID)" & _
                  " Select TransactionID, ComputerID, OrderDetailID, ProductID, ProductCode, Amount, ProductSetType, ShopID, CommentForOrderID" & _
                  " From OrderCommentLinkFront Where TransactionID = " & _
-                                transID & " AND ComputerID = " & comID
+                                transID & " AND ComputerID = " & comID & _
+                 " AND OrderDetailID IN (Select OrderDetailID From OrderDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & " AND OrderStatusID < 0)"
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         strStage = " Transfer Data From OrderTransactionOtherIncomeDetailFront To DepositOtherIncomeDetail." & vbLf

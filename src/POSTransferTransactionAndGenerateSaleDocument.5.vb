@@ -55,8 +55,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' The net price is rebuilt from the small-unit quantity, so the line total stays equal
             ' to the unit price times the quantity. Only the listed detail rows of this one
             ' document change.
-            cmd = "Update DocDetail Set ProductPricePerUnit = " & productPricePerUnit & ", " & _
-                    "    ProductNetPrice = UnitSmallAmount * " & productPricePerUnit & " " & _
+            cmd = "Update DocDetail Set ProductPricePerUnit = " & productPricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
+                    "    ProductNetPrice = UnitSmallAmount * " & productPricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & " " & _
                     "Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND " & _
                     " DocDetailID IN (" & selDocDetailID & ") AND ProductID = " & dt.Rows(loopCount)("MaterialID")
 
@@ -65,8 +65,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' The sale-document detail carries the same price, so both stay in step within the
             ' same transaction.
             If isUseSaleDocumentFeature = True Then
-                cmd = "Update SaleDocDetailFront Set MaterialPricePerUnit = " & productPricePerUnit & ", " & _
-                    "    MaterialNetPrice = UseSmallAmount * " & productPricePerUnit & " " & _
+                cmd = "Update SaleDocDetailFront Set MaterialPricePerUnit = " & productPricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
+                    "    MaterialNetPrice = UseSmallAmount * " & productPricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & " " & _
                     "Where SaleDocumentID = " & docID & " AND SaleDocShopID = " & docShopID & " AND " & _
                     " SaleDocDetailID IN (" & selDocDetailID & ") AND MaterialID = " & dt.Rows(loopCount)("MaterialID")
 

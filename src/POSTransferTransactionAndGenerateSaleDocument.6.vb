@@ -393,15 +393,15 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                   "PComponentGroup pg, ProductComponent pc " &
             "Where od.MainProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND " &
             " pg.StartDate <= od.SaleDate AND (pg.EndDate Is NULL OR pg.EndDate >= od.SaleDate) AND " &
-            " pg.PGroupID = pc.PGroupID AND pg.ProductID = pc.ProductID AND od.MainSaleMode = pc.SaleMode AND " &
+            " pg.PGroupID = pc.PGroupID AND pg.ProductID = pc.ProductID AND od.ValidSaleMode = pc.SaleMode AND " &
             "od.ProductSet IN (1,-2) "
 
         ' Expands set types 1 and -2 into their materials as new rows with ProductSet -1.
         ' ValidSaleMode is taken from MainSaleMode and BaseAmount from MaterialAmount. Example:
         ' set 5 in sale mode 2 with material 20 at 0.25 adds (5, 2, -1, date, 20, 2, 0.25). The
-        ' join uses MainSaleMode, not ValidSaleMode, so the reset above does not change which
-        ' materials are found. The new rows carry -1, which is outside (1,-2), so they are never
-        ' expanded again.
+        ' join uses ValidSaleMode, so a set whose components are stored only under the minimum
+        ' sale mode is expanded from those. The new rows carry -1, which is outside (1,-2), so
+        ' they are never expanded again.
         Call dbUtil.sqlExecute(strStmt, objCnn)
 
         'Products that have set and component status is complete product

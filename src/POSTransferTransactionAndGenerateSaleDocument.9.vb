@@ -266,7 +266,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 " p.ValidProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND pg.PGroupID = pc.PGroupID AND " & _
                 " pg.ProductID = pc.ProductID AND p.ValidSaleMode = pc.SaleMode AND " & _
                 " pg.StartDate <= od.SaleDate AND ((pg.EndDate IS NULL) OR (pg.EndDate >= od.SaleDate)) AND " & _
-                " od.ProductSetType IN (0,3,12,14,15,16,-4,-6,-16,-17, -1) Group by od.TransactionID, od.ComputerID, od.OrderDetailID, pc.MaterialID, od.StockInvID, " & _
+                " p.ProductSet IN (0,3,12,14,15,16,-4,-6,-16,-17, -1) Group by od.TransactionID, od.ComputerID, od.OrderDetailID, pc.MaterialID, od.StockInvID, " & _
                 " od.SaleDate, od.CloseComputerID "
         dbUtil.sqlExecute(str, objCnn)
 

@@ -112,9 +112,9 @@ Public Class FrontTransferTests
             Assert.Equal(1, db.Count("DepositOrderDetail"))
             Assert.Equal({1D, 2D, 2D, 100D, 90D, 80D}, {CDec(deposit("DepositOrderID")), CDec(deposit("OrderStatusID")), CDec(deposit("Amount")),
                                                       CDec(deposit("TotalRetailPrice")), CDec(deposit("TotalPrice")), CDec(deposit("SalePrice"))})
-            Assert.Equal(2, db.Count("DepositOrderProductLinkDetail", "TransactionID = 5"))
+            Assert.Equal("5/1", db.Scalar("Select Group_Concat(Concat(TransactionID, '/', OrderDetailID)) From DepositOrderProductLinkDetail"))
             Assert.Equal(1, db.Count("DepositOrderPromotionDiscountDetail", "TransactionID = 5"))
-            Assert.Equal(2, db.Count("DepositOrderCommentDetailLink", "TransactionID = 5"))
+            Assert.Equal("5/1", db.Scalar("Select Group_Concat(Concat(TransactionID, '/', OrderDetailID)) From DepositOrderCommentDetailLink"))
             Assert.Equal(1, db.Count("DepositOtherIncomeDetail", "OtherIncomeID = 8"))
             Assert.Equal(1, db.Count("DepositPayByVoucher", "VoucherNo = 'V1'"))
             ' The deposit line and its rows leave; the other line and the other bill stay.

@@ -68,9 +68,12 @@ Public Class SaleDocumentTests
         Using db As New PosDatabase
             AddShop(db)
             AddBill(db, 5, docType:=8, saleMode:=2)
-            db.Exec("Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(2, 11, 2, 101, 1), (2, 11, 2, 102, 5)")
+            db.Exec("Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(2, 11, 2, 101, 1), (2, 11, 2, 102, 5); " &
+                    "Insert INTO OrderDetail(TransactionID, ComputerID, OrderDetailID, ProductID, ProductSetType, Amount, SaleMode) VALUES(5, 1, 3, 20, 1, 2, 1)")
             T.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForSaleDocument(db.DbUtil, db.Cnn, 1, SaleDate, 1)
             Assert.Equal(5D, CDec(db.Scalar("Select UseAmount From MaterialUseInSale1 Where OrderDetailID = 2 AND MaterialID = 102")))
+            ' Two of set 20 in sale mode 1: products 10 and 11 under sale mode 1.
+            Assert.Equal("101=6.0000,102=1.0000", db.Scalar("Select Group_Concat(Concat(MaterialID, '=', UseAmount) Order by MaterialID) From MaterialUseInSale1 Where OrderDetailID = 3"))
             T.PrepareDataForCreateSaleDocumentForNotCalculateStockForSaleDocument(db.DbUtil, db.Cnn, "OrderTransaction", "OrderDetail", 1, SaleDate, 1)
             Assert.Equal(5D, CDec(db.Scalar("Select UseAmount From MaterialUseInSale1 Where OrderDetailID = 2 AND MaterialID = 102")))
         End Using
@@ -174,6 +177,14 @@ Public Class SaleDocumentTests
     Public Sub SummaryCombinesEveryComputersDocumentsOfEachDayOfARange()
         Using db As New PosDatabase
             AddComputerSaleDocuments(db)
+            ' Inside the caller's transaction, a rollback undoes the whole run.
+            Using trans As MySqlTransaction = db.Cnn.BeginTransaction()
+                T.GenerateSummarySaleDocumentFromBetweenDate(db.DbUtil, db.Cnn, trans, 0, 1, SaleDate.AddDays(1), SaleDate, 7, 1, TransferTime)
+                trans.Rollback()
+            End Using
+            Assert.Equal("", SummaryLines(db, 20, "'2026-03-17'"))
+            Assert.Equal(0, db.Count("SaleDocumentSummaryLog"))
+
             T.GenerateSummarySaleDocumentFromBetweenDate(db.DbUtil, db.Cnn, Nothing, 0, 1, SaleDate.AddDays(1), SaleDate, 7, 1, TransferTime)
 
             Assert.Equal("1:101=5@11.2=56 2:102=0@0=5 3:103=4@2.5=10", SummaryLines(db, 20, "'2026-03-17'"))

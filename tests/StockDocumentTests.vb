@@ -39,8 +39,15 @@ Public Class StockDocumentTests
                     "Insert INTO ProductComponent(PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES(2, 11, 3, 102, 5); " &
                     "Insert INTO OrderUnSelectComponent(TransactionID, ComputerID, OrderDetailID, MaterialID, MaterialAmount) VALUES(5, 1, 1, 101, 2)")
 
-            T.PrepareDataForCreateSaleDocumentForOneTransactionForDocument(db.DbUtil, db.Cnn, Properties(db), 5, 1, "OrderTransaction", "OrderDetail", 1, SaleDate, False, False)
-            T.CreateSaleStockMaterialForDocument(db.DbUtil, db.Cnn, Nothing, "OrderTransaction", 2, 7, 1, False, TransferTime)
+            ' A culture with a decimal comma still writes 1.5 as a number.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                T.PrepareDataForCreateSaleDocumentForOneTransactionForDocument(db.DbUtil, db.Cnn, Properties(db), 5, 1, "OrderTransaction", "OrderDetail", 1, SaleDate, False, False)
+                T.CreateSaleStockMaterialForDocument(db.DbUtil, db.Cnn, Nothing, "OrderTransaction", 2, 7, 1, False, TransferTime)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
 
             ' Line 1: 3 x product 10 less the unselected 2 of 101; line 3: set 20 through products
             ' 10 and 11; line 4 is void; line 5: product 11 in sale mode 2 falls back to sale mode 3
@@ -51,11 +58,13 @@ Public Class StockDocumentTests
             Assert.Equal(1, CInt(db.Scalar("Select AlreadyCalculateStock From OrderTransaction")))
 
             ' Without property 98 the minimum sale mode is 1; a list of order ids limits the lines.
+            ' Set 20 in sale mode 2 takes its products from sale mode 1.
             db.Exec("Delete From ProgramPropertyValue")
             AddBill(db, 6, saleMode:=2)
-            T.PrepareDataForCreateSaleDocumentForOneTransactionForDocument(db.DbUtil, db.Cnn, Properties(db), 6, 1, "OrderTransaction", "OrderDetail", "2", 1, SaleDate, False, False)
+            db.Exec("Insert INTO OrderDetail(TransactionID, ComputerID, OrderDetailID, ProductID, ProductSetType, Amount, SaleMode) VALUES(6, 1, 3, 20, 1, 1, 2)")
+            T.PrepareDataForCreateSaleDocumentForOneTransactionForDocument(db.DbUtil, db.Cnn, Properties(db), 6, 1, "OrderTransaction", "OrderDetail", "2, 3", 1, SaleDate, False, False)
             T.CreateSaleStockMaterialForDocument(db.DbUtil, db.Cnn, Nothing, 0, "OrderTransaction", 2, 7, 1, False, TransferTime)
-            Assert.Equal("2:101=1", LinkedLines(db, 6))
+            Assert.Equal("2:101=1 3:101=3 3:102=0.5", LinkedLines(db, 6))
         End Using
     End Sub
 

@@ -123,6 +123,7 @@ Public Class TransferTests
             AddShop(db, autoClose:=0)
             SetProperty(db, 128, "1")
             AddFrontBill(db, 5)
+            db.Exec("Update ProductLevel Set HasSplitTransactionFeature = 1; Insert INTO SplitOrderTransactionFront(SplitTransactionID, SplitComputerID, TransactionID, ComputerID) VALUES(5, 1, 5, 1)")
 
             Assert.True(Transfer(db, 5))
             Assert.Equal(2, db.Count("OrderDetail"))
@@ -135,6 +136,7 @@ Public Class TransferTests
             Assert.Equal(2D, CDec(db.Scalar("Select Amount From OrderDetail Where OrderDetailID = 3")))
             Assert.Equal(1, db.Count("OrderTransaction"))
             Assert.Equal(1, db.Count("PayDetail"))
+            Assert.Equal(1, db.Count("SplitOrderTransaction"))
             Assert.Equal(0, db.Count("OrderTransactionFront"))
             Assert.Equal(0, db.Count("OrderDetailFront"))
         End Using
