@@ -29,10 +29,11 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         saleDateString = FormatDateForMySQL(saleDate)
 
         ' The table is dropped before it is created, so rows left by an earlier run that stopped
-        ' before the final drop are never mixed into this one.
-        sql = "Drop Table If Exists SelectTransactionForVoid" & posComID & "; "
+        ' before the final drop are never mixed into this one. As a temporary table it commits
+        ' nothing, so the caller's transaction stays whole.
+        sql = "Drop Temporary Table If Exists SelectTransactionForVoid" & posComID & "; "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
-        sql = "Create Table If Not Exists SelectTransactionForVoid" & posComID & " (TransactionID int NOT NULL, ComputerID int NOT NULL, ShopID int NOT NULL,  " & _
+        sql = "Create Temporary Table If Not Exists SelectTransactionForVoid" & posComID & " (TransactionID int NOT NULL, ComputerID int NOT NULL, ShopID int NOT NULL,  " & _
             " StockInvID int NOT NULL, CloseComputerID int NOT NULL); "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
@@ -94,7 +95,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         ' Work table removed on the normal path. If an error happens earlier, the drop at the
         ' start of the next call clears it.
-        sql = "Drop Table If Exists SelectTransactionForVoid" & posComID & "; "
+        sql = "Drop Temporary Table If Exists SelectTransactionForVoid" & posComID & "; "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
 

@@ -176,6 +176,12 @@ Public Class StockDocumentTests
             AddBill(db, 6)
             T.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForDocument(db.DbUtil, db.Cnn, 1, 2, SaleDate, 1, "2", "1")
             T.CreateSaleStockMaterialForDocument(db.DbUtil, db.Cnn, Nothing, "OrderTransaction", 2, 7, 1, False, TransferTime)
+            ' Inside the caller's transaction, a rollback undoes the void.
+            Using trans As MySqlTransaction = db.Cnn.BeginTransaction()
+                T.CreateAmountAndPriceMaterialDocDetailFromVoid(db.DbUtil, db.Cnn, trans, 5, 1, 1, 1, "OrderTransaction", "OrderDetail", 2, 3, SaleDate, 7, 1, "2", "1", TransferTime)
+                trans.Rollback()
+            End Using
+            Assert.Equal("", VoidLines(db, 5))
             T.CreateAmountAndPriceMaterialDocDetailFromVoid(db.DbUtil, db.Cnn, Nothing, 5, 1, 1, 1, "OrderTransaction", "OrderDetail", 2, 3, SaleDate, 7, 1, "2", "1", TransferTime)
             Assert.Equal("1:101=6@10/3 1:102=1.5@0/3 2:101=1@10/3", VoidLines(db, 5))
             Assert.Equal("", VoidLines(db, 6))
