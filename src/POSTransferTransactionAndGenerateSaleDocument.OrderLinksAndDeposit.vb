@@ -1,6 +1,5 @@
 Imports POSMySQL
 Imports POSMySQL.POSControl
-Imports POSMySQL.POSUtility
 Imports pRoMiSeProgramProperty
 Imports MySql.Data.MySqlClient
 Imports POSDBSQLFront

@@ -3,13 +3,11 @@ Option Explicit On
 
 Imports System.Data
 Imports POSDBSQLFront.POSUtilSQL
-Imports POSDBSQLFront.POSTransactionControl
 Imports MySql.Data
 Imports MySql.Data.MySqlClient
 Imports POSMySQL
 Imports POSMySQL.POSControl
 Imports pRoMiSeUtil.pRoMiSeUtil
-Imports POSProgramProperty
 
 Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 

@@ -1,4 +1,3 @@
-Imports POSDBSQLFrontClass
 Imports System.Data.SqlClient
 Imports MySql.Data.MySqlClient
 Imports System.Runtime.InteropServices

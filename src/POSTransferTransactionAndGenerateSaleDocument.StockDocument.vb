@@ -1,12 +1,10 @@
 Imports POSMySQL.POSControl
-Imports POSMySQL.POSMySQLFunction
 Imports pRoMiSeProgramProperty
 Imports pRoMiSeProgramProperty.ProgramPropertyFunction
 Imports pRoMiSeUtil.pRoMiSeUtil
 
 Imports MySql.Data.MySqlClient
 
-Imports POSMySQL.SaleMaterialDocument
 
 Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 

@@ -1,10 +1,8 @@
 Imports POSMySQL
 Imports POSMySQL.POSControl
-Imports POSMySQL.POSUtil
 Imports MySql.Data
 Imports MySql.Data.MySqlClient
 Imports POSDBSQLFront
-Imports pRoMiSeUtil.Util
 Imports pRoMiSeProgramProperty.ProgramPropertyFunction
 
 Partial Public Class POSTransferTransactionAndGenerateSaleDocument

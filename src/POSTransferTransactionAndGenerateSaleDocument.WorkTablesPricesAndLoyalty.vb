@@ -4,11 +4,8 @@ Imports MySql.Data
 Imports MySql.Data.MySqlClient
 Imports pRoMiSeUtil.pRoMiSeUtil
 Imports POSMySQL.POSControl
-Imports pRoMiSeProgramProperty.ProgramProperty
 Imports POSDBSQLFront.POSGenerateDBSQL
 Imports POSDBSQLFront.POSUtilSQL
-Imports POSMySQL.POSMySQLUtil
-Imports POSMySQL.POSMySQL
 #End Region
 
 Partial Public Class POSTransferTransactionAndGenerateSaleDocument
