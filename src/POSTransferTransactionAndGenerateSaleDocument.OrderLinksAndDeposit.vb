@@ -319,7 +319,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         ' Marks every delivery row of the transaction with status 1.
-        strSQL = "Update OrderTransactionDeliveryDetailFront Set DeliveryStatus = " & 1 & _
+        strSQL = "Update OrderTransactionDeliveryDetailFront Set DeliveryStatus = 1" & _
                     " Where TransactionID = " & transID & " AND ComputerID = " & comID
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 

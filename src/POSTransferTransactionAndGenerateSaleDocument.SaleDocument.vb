@@ -60,11 +60,11 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 If isNormalReceipt Then
                     ' Normal and other receipts use different transaction status lists; the order
                     ' status list is the same for both.
-                    transactionStatusWhere = 2 & ", " & 5 & ", " & 8
-                    orderStatusWhere = 1 & ", " & 5 & ", " & 3 & ", " & 4
+                    transactionStatusWhere = "2, 5, 8"
+                    orderStatusWhere = "1, 5, 3, 4"
                 Else
-                    transactionStatusWhere = 11 & ", " & 12 & ", " & 13
-                    orderStatusWhere = 1 & ", " & 5 & ", " & 3 & ", " & 4
+                    transactionStatusWhere = "11, 12, 13"
+                    orderStatusWhere = "1, 5, 3, 4"
                 End If
 
                 InsertSaleMaterialFromDataTableToDatabase(dbUtil, objCnn, objTrans, headOrBranch, staffID, posComID, updateDateTime, rsMaterialData.Rows(iPos)("ReceiptDocType"), saleMaterialOriginalDocumentTypeID, rsMaterialData.Rows(iPos)("StockInvID"), rsMaterialData.Rows(iPos)("CloseComputerID"), rsMaterialData.Rows(iPos)("SaleDate"), transactionStatusWhere, orderStatusWhere, isNormalReceipt, False)
@@ -99,7 +99,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
                 If isNormalReceipt Then
                     'Need to create Void stock document
-                    transactionStatusWhere = 2 & ", " & 8
+                    transactionStatusWhere = "2, 8"
                     ' The void pass is narrower than the sale pass: transaction status 2 or 8 and
                     ' order status 4 only.
                     orderStatusWhere = 4

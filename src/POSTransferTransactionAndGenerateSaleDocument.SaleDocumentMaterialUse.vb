@@ -83,7 +83,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' This filter must be built before str is overwritten with the Insert, because the Insert
         ' text embeds it. Lines with OrderStatusID 3 are left out. The string starts with a space
         ' so it can follow a number directly.
-        str = " AND od.OrderStatusID <> " & 3 & " "
+        str = " AND od.OrderStatusID <> 3 "
 
         If createOnlyOrderID <> "" Then
             str &= " AND od.OrderDetailID IN (" & createOnlyOrderID & ") "
@@ -143,7 +143,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Dim returnStr As String
 
         CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, True)
-        str = " AND od.OrderStatusID <> " & 3 & " "
+        str = " AND od.OrderStatusID <> 3 "
 
         If usingInvFromPrinter = False Then
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
@@ -192,7 +192,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Dim returnStr As String
 
         CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, True)
-        str = " AND od.OrderStatusID <> " & 3 & " "
+        str = " AND od.OrderStatusID <> 3 "
 
         If usingInvFromPrinter = False Then
             str = "Insert INTO SelectOrderDetailTemp" & posComID & _
@@ -262,7 +262,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 " ProductComponent pc " & _
                 "Where od.ProductID = p.MainProductID AND od.SaleMode = p.MainSaleMode AND od.SaleDate = p.SaleDate AND " & _
                 " ((od.ProductSetType = p.ProductSet AND od.ProductSetType <> 1) OR (od.ProductSetType = - p.ProductSet AND od.ProductSetType = 1)) AND " & _
-                " p.ValidProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND pg.PGroupID = pc.PGroupID AND " & _
+                " p.ValidProductID = pg.ProductID AND pg.SaleMode = 1 AND pg.PGroupID = pc.PGroupID AND " & _
                 " pg.ProductID = pc.ProductID AND p.ValidSaleMode = pc.SaleMode AND " & _
                 " pg.StartDate <= od.SaleDate AND ((pg.EndDate IS NULL) OR (pg.EndDate >= od.SaleDate)) AND " & _
                 " p.ProductSet IN (0,3,12,14,15,16,-4,-6,-16,-17, -1) Group by od.TransactionID, od.ComputerID, od.OrderDetailID, pc.MaterialID, od.StockInvID, " & _

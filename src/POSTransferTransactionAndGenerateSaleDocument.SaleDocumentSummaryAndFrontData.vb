@@ -175,7 +175,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' removed from front.
         sql = "Delete From OrderProcessDetailFront "
         If transID <> -1 And transComID <> -1 Then
-            sql &= "Where TransactionID = " & transID & " AND ComputerID = " & transComID & ""
+            sql &= "Where TransactionID = " & transID & " AND ComputerID = " & transComID
 
             If transferOnlyOrderID <> "" Then
                 sql &= " AND OrderDetailID IN (" & transferOnlyOrderID & ") "

@@ -18,7 +18,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' Appended to every non-redeem query, including both halves of the UNION, so order details
         ' with OrderStatusID 3 never reach the temp table there. The redeem branch does not append
         ' it.
-        Dim strVoidOrder As String = " AND od.OrderStatusID <> " & 3 & " "
+        Dim strVoidOrder As String = " AND od.OrderStatusID <> 3 "
 
         ' createOnlyOrderID goes into the IN list as written, so it must be a comma-separated list
         ' of IDs. An empty string keeps all details. It rides on strVoidOrder, so the redeem
@@ -91,9 +91,9 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                       "TransactionID, ComputerID,  OrderDetailID, OrderStatusID, ProductID, SaleMode, Amount, " &
                       "ProductSetType, StockInvID,  SaleDate, CloseComputerID, ShopID) " &
                       "Select od.TransactionID, od.ComputerID, od.OrderDetailID, " &
-                      1 & ", od.ProductID, " &
-                      1 & ", od.Amount, " &
-                      0 & ", ot.StockInvID, " & _
+                      "1, od.ProductID, " &
+                      "1, od.Amount, " &
+                      "0, ot.StockInvID, " & _
                       pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(saleDate) & ", " &
                       " ot.ComputerID, ot.ShopID " &
                       "From " & transactionTableName & " ot, " & orderDetailTableName & " od " &
@@ -133,7 +133,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         Dim result As Integer
         Dim strStmt As String
-        Dim strVoidOrder As String = " AND od.OrderStatusID <> " & 3 & " "
+        Dim strVoidOrder As String = " AND od.OrderStatusID <> 3 "
 
         ' The redeem branch matches RedeemDate instead of SaleDate and stores it as SaleDate. It
         ' does not use orderStatusID, ReceiptID or DocType.
@@ -197,9 +197,9 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                   "TransactionID, ComputerID, OrderDetailID, OrderStatusID, ProductID, SaleMode, Amount, " &
                   "ProductSetType, StockInvID, SaleDate, CloseComputerID, ShopID) " &
                   "Select od.TransactionID, od.ComputerID, od.OrderDetailID, " &
-                  1 & ", od.ProductID, " &
-                  1 & ", od.Amount, " &
-                  0 & ", ot.StockInvID, " & _
+                  "1, od.ProductID, " &
+                  "1, od.Amount, " &
+                  "0, ot.StockInvID, " & _
                   "ot.RedeemDate, ot.ComputerID, ot.ShopID " &
                   "From " & transactionTableName & " ot, " & orderDetailTableName & " od " &
                   "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " &
@@ -236,7 +236,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         Dim result As Integer
         Dim strStmt As String
-        Dim strVoidOrder As String = " AND od.OrderStatusID <> " & 3 & " "
+        Dim strVoidOrder As String = " AND od.OrderStatusID <> 3 "
 
         If usingInvFromPrinter = False Then
             'ใช้สูตรเดิม เก็บ Stock By Printer แยกต่างหาก คือใช้ StockInvID จาก TransactionHD แล้วนำค่านั้นไปคำนวณ Stock Product ใน StockInvID นั้น 
@@ -360,10 +360,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' NULL.
             strStmt = "Select od.*, pg.SetGroupNo From ProductTempForValidSaleMode" & posComID & " od " &
                       "LEFT OUTER JOIN PComponentGroup pg " &
-                      " ON od.ValidProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND pg.StartDate <= od.SaleDate AND " &
+                      " ON od.ValidProductID = pg.ProductID AND pg.SaleMode = 1 AND pg.StartDate <= od.SaleDate AND " &
                       " (pg.EndDate Is NULL OR pg.EndDate >= od.SaleDate) AND " &
-                      " ((od.ProductSet = " & 7 & " AND pg.SetGroupNo = -1) OR " &
-                      " (od.ProductSet <> " & 7 & " AND pg.SetGroupNo >= 0)) LEFT OUTER JOIN ProductComponent pc " &
+                      " ((od.ProductSet = 7 AND pg.SetGroupNo = -1) OR " &
+                      " (od.ProductSet <> 7 AND pg.SetGroupNo >= 0)) LEFT OUTER JOIN ProductComponent pc " &
                       " ON pc.ProductID = pg.ProductID AND pc.SaleMode = od.MainSaleMode AND pc.PGroupID = pg.PGroupID " &
                       "Where pc.PGroupID IS NULL AND od.ValidSaleMode <> " & intMinSaleMode
             dt = dbUtil.List(strStmt, objCnn)
@@ -374,7 +374,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 ' MainProductID. A repeated row in dt finds nothing left to change. Example:
                 ' product 10 sold in sale mode 2, with components stored only for sale mode 1,
                 ' gets ValidSaleMode 1 when the minimum is 1.
-                strStmt = "Update ProductTempForValidSaleMode" & posComID & " Set ValidSaleMode = " & intMinSaleMode & "" &
+                strStmt = "Update ProductTempForValidSaleMode" & posComID & " Set ValidSaleMode = " & intMinSaleMode &
                             " Where ValidProductID = " & dt.Rows(index).Item("ValidProductID") & " AND" &
                             " ValidSaleMode = " & dt.Rows(index).Item("ValidSaleMode") & " AND " &
                             " SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(dt.Rows(index).Item("SaleDate"))
@@ -391,7 +391,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             "Select od.MainProductID, od.MainSaleMode, -1, od.SaleDate, pc.MaterialID, od.MainSaleMode, pc.MaterialAmount " &
             "From ProductTempForValidSaleMode" & posComID & " od, " &
                   "PComponentGroup pg, ProductComponent pc " &
-            "Where od.MainProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND " &
+            "Where od.MainProductID = pg.ProductID AND pg.SaleMode = 1 AND " &
             " pg.StartDate <= od.SaleDate AND (pg.EndDate Is NULL OR pg.EndDate >= od.SaleDate) AND " &
             " pg.PGroupID = pc.PGroupID AND pg.ProductID = pc.ProductID AND od.ValidSaleMode = pc.SaleMode AND " &
             "od.ProductSet IN (1,-2) "
@@ -415,7 +415,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             'ส่วน SubProduct สำหรับที่ไม่ได้เป็น PG Term ไม่ต้อง Check SaleMode : SaleMode คนดูจะใช้ตามตัว Main ซึ่ง Insert ไว้จะเป็น SaleMode ของ parent อยู่แล้ว
             strStmt = "Select od.* From ProductTempForValidSaleMode" & posComID & " od " &
                         "LEFT OUTER JOIN PComponentGroup pg " &
-                        " ON od.ValidProductID = pg.ProductID AND pg.SaleMode = " & 1 & " AND pg.StartDate <= od.SaleDate AND " &
+                        " ON od.ValidProductID = pg.ProductID AND pg.SaleMode = 1 AND pg.StartDate <= od.SaleDate AND " &
                         " (pg.EndDate Is NULL OR pg.EndDate >= od.SaleDate) LEFT OUTER JOIN ProductComponent pc " &
                         " ON pc.ProductID = pg.ProductID AND pc.SaleMode = od.MainSaleMode AND pc.PGroupID = pg.PGroupID " &
                         "Where pc.PGroupID IS NULL AND od.ProductSet = -1 AND od.ValidSaleMode <> " & intMinSaleMode
@@ -427,10 +427,10 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             For index As Integer = 0 To dt.Rows.Count - 1
                 ' ProductSet = -1 keeps this update off the seeded rows from the first pass, which
                 ' may share product, mode and date.
-                strStmt = "Update ProductTempForValidSaleMode" & posComID & " Set ValidSaleMode = " & intMinSaleMode & "" &
+                strStmt = "Update ProductTempForValidSaleMode" & posComID & " Set ValidSaleMode = " & intMinSaleMode &
                             " Where ValidProductID = " & dt.Rows(index).Item("ValidProductID") & " AND" &
                             " ValidSaleMode = " & dt.Rows(index).Item("ValidSaleMode") & " AND " &
-                            " SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(dt.Rows(index).Item("SaleDate")) & "" &
+                            " SaleDate = " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(dt.Rows(index).Item("SaleDate")) &
                             " AND ProductSet = -1 "
 
                 Call dbUtil.sqlExecute(strStmt, objCnn)
