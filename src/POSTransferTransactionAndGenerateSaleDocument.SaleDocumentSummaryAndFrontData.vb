@@ -243,7 +243,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' before the copy below, which matches only vf.ShopID = shopID. For example, brandID 3
             ' and shopID 12 turn a row with ShopID 30000012 into ShopID 12, and the same amount is
             ' taken off TransactionID and ComputerID.
-            sql = "Update Voucher_SyncLogFront Set ShopID = ShopID - " & unUsedBrandStartOrderID & ", TransactionID = TransactionID - " & unUsedBrandStartOrderID & ", ComputerID = ComputerID - " & unUsedBrandStartOrderID & " Where SyncStatus = 1 AND ShopID = " & (brandID * 10000000) + shopID
+            sql = "Update Voucher_SyncLogFront Set ShopID = ShopID - " & unUsedBrandStartOrderID & ", TransactionID = TransactionID - " & unUsedBrandStartOrderID & ", ComputerID = ComputerID - " & unUsedBrandStartOrderID & " Where SyncStatus = 1 AND ShopID = " & unUsedBrandStartOrderID + shopID
             dbUtil.sqlExecute(sql, objCnn, objTrans)
 
             unUsedBrandStartOrderID = brandID * 10000
@@ -251,7 +251,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             ' This second pass handles the smaller offset. With brandID 3 and shopID 12, ShopID
             ' 30012 becomes 12. Each update matches one exact ShopID, so a row is changed by one
             ' pass at most.
-            sql = "Update Voucher_SyncLogFront Set ShopID = ShopID - " & unUsedBrandStartOrderID & ", TransactionID = TransactionID - " & unUsedBrandStartOrderID & ", ComputerID = ComputerID - " & unUsedBrandStartOrderID & " Where SyncStatus = 1 AND ShopID = " & (brandID * 10000) + shopID
+            sql = "Update Voucher_SyncLogFront Set ShopID = ShopID - " & unUsedBrandStartOrderID & ", TransactionID = TransactionID - " & unUsedBrandStartOrderID & ", ComputerID = ComputerID - " & unUsedBrandStartOrderID & " Where SyncStatus = 1 AND ShopID = " & unUsedBrandStartOrderID + shopID
             dbUtil.sqlExecute(sql, objCnn, objTrans)
         End If
 
