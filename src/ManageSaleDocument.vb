@@ -6,7 +6,6 @@ Friend Class ManageSaleDocument
     ''' DocumentUDDID alone.
     ''' </summary>
     Friend Shared Function AddOrRetrieveDocumentIDDocShopID(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal headOrBranch As Integer, ByVal invID As Integer, ByVal docTypeID As Integer, ByVal docDate As Date, ByVal fromComID As Integer, ByVal staffID As Integer, ByVal docUpdateDateTime As String, ByRef docID As Integer, ByRef docShopID As Integer, ByVal isUseSaleDocumentFeature As Boolean, ByVal UDDIDFromMPOS As String) As Integer
-        Dim retAddOrRetrieveDocumentIDDocShopID As Integer
         Dim cmpFieldsCaseAlreadyReceivedSomeItems As String
         Dim objRs As DataTable
         ' This value and docUpdateDateTime are spliced into SQL without quotes, so each must
@@ -43,7 +42,7 @@ Friend Class ManageSaleDocument
             cmpFieldsCaseAllNewItems = " Update Document Set UpdateDate = " & docUpdateDateTime & ", AlreadyExportToHQ = 1, IsUpdateDocDetail = 1  Where DocumentID = " & docID & " AND ShopID = " & docShopID
             dbUtil.sqlExecute(cmpFieldsCaseAllNewItems, objCnn, objTrans)
         End If
-        Return retAddOrRetrieveDocumentIDDocShopID
+        Return 0
     End Function
 
     ''' <summary>
@@ -51,7 +50,6 @@ Friend Class ManageSaleDocument
     ''' DocumentUDDID is added only when a UDDID is given.
     ''' </summary>
     Friend Shared Function InsertNewSaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal stockInvID As Integer, ByVal docTypeID As Integer, ByVal docYear As Integer, ByVal docMonth As Integer, ByVal docNumber As Integer, ByVal docDate As String, ByVal fromComID As Integer, ByVal staffID As Integer, ByVal updateDateTime As String, ByVal uddIDFromMPOS As String) As Integer
-        Dim retInsertNewSaleDocument As Integer
         Dim cmpFieldsCase4 As String
         Dim additionFieldInFirstValue As String
         Dim additionValueInSecondValue As String
@@ -66,20 +64,19 @@ Friend Class ManageSaleDocument
 
         dbUtil.sqlExecute(cmpFieldsCase4, objCnn, objTrans)
 
-        Return retInsertNewSaleDocument
+        Return 0
     End Function
 
     ''' <summary>
     ''' Links a Document row to its computer so it can be found by date, shop, type and computer.
     ''' </summary>
     Friend Shared Function InsertNewSaleDocumentFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal stockInvID As Integer, ByVal docTypeID As Integer, ByVal docDate As String, ByVal fromComID As Integer) As Integer
-        Dim retStockInMaterial As Integer
         Dim cmpFieldsCase1 As String
 
         cmpFieldsCase1 = "Insert INTO SaleDocumentFront(SaleDocumentID, SaleDocShopID, ProductLevelID, DocumentTypeID, " & " DocumentDate, SaleFromComputerID) VALUES(" & docID & ", " & docShopID & "," & stockInvID & ", " & docTypeID & ", " & docDate & ", " & fromComID & " )"
         dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
 
-        Return retStockInMaterial
+        Return 0
     End Function
 
     ''' <summary>
@@ -134,27 +131,25 @@ Friend Class ManageSaleDocument
     ''' point as the decimal separator, whatever the machine's culture.
     ''' </summary>
     Friend Shared Function InsertSaleDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, ByVal materialID As Integer, ByVal materialUnitSmallID As Integer, ByVal materialAmount As Decimal, ByVal unitName As String, ByVal unitSmallAmount As Decimal, ByVal unitID As Integer, ByVal pricePerUnit As Decimal, ByVal netPrice As Decimal) As Integer
-        Dim retInsertSaleDocDetail As Integer
         Dim cmpFieldsCase2 As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
         cmpFieldsCase2 = "Insert INTO DocDetail(DocumentID, ShopID, DocDetailID, ProductID, ProductUnit, ProductAmount, " & " UnitName, UnitSmallAmount, UnitID, ProductPricePerUnit, ProductNetPrice)VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & "," & unitID & "," & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ") "
         dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
-        Return retInsertSaleDocDetail
+        Return 0
     End Function
 
     ''' <summary>
     ''' materialUnitSmallID is written to the UnitID column here.
     ''' </summary>
     Friend Shared Function InsertSaleDocDetailFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, ByVal transID As Integer, ByVal transComID As Integer, ByVal orderDetailID As Integer, ByVal materialID As Integer, ByVal materialUnitSmallID As Integer, ByVal unitName As String, ByVal unitSmallAmount As Decimal, ByVal pricePerUnit As Decimal, ByVal netPrice As Decimal) As Integer
-        Dim retInsertSaleDocDetailFront As Integer
         Dim cmpFieldsCase3 As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
         cmpFieldsCase3 = "Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID,  TransactionID, ComputerID, OrderDetailID, MaterialID, UseSmallAmount, UnitName,  UnitID, MaterialPricePerUnit, MaterialNetPrice) VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & transID & ", " & transComID & ", " & orderDetailID & ", " & materialID & ", " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & materialUnitSmallID & ", " & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
         dbUtil.sqlExecute(cmpFieldsCase3, objCnn, objTrans)
 
-        Return retInsertSaleDocDetailFront
+        Return 0
     End Function
 
     ''' <summary>
@@ -162,7 +157,6 @@ Friend Class ManageSaleDocument
     ''' list of IDs. Front lines are deleted only when the feature is on.
     ''' </summary>
     Friend Shared Function DeleteSaleDocDetailAndFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal strDocDetailID As String, ByVal isUseSaleDocumentFeature As Boolean) As Integer
-        Dim retDeleteSaleDocDetailAndFront As Integer
         Dim cmpFieldsCase1 As String
         Dim cmpFieldsCase2 As String
         cmpFieldsCase1 = "Delete From DocDetail Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND " & " DocDetailID IN (" & strDocDetailID & ")"
@@ -173,7 +167,7 @@ Friend Class ManageSaleDocument
             dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
         End If
 
-        Return retDeleteSaleDocDetailAndFront
+        Return 0
     End Function
 
     ''' <summary>
@@ -181,11 +175,10 @@ Friend Class ManageSaleDocument
     ''' ProductID changes. If no line matches, nothing is inserted.
     ''' </summary>
     Friend Shared Function UpdateSaleMaterialDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal materialID As Integer, ByVal materialAmount As Decimal, ByVal unitSmallAmount As Decimal) As Integer
-        Dim retUpdateSaleMaterialDocDetail As Integer
         Dim cmpFieldsCaseAllTmpMat As String
         cmpFieldsCaseAllTmpMat = " Update DocDetail  Set ProductAmount = ProductAmount + " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ",  " & " UnitSmallAmount = UnitSmallAmount + " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND  " & " ProductID = " & materialID
         dbUtil.sqlExecute(cmpFieldsCaseAllTmpMat, objCnn, objTrans)
-        Return retUpdateSaleMaterialDocDetail
+        Return 0
     End Function
 
     ''' <summary>
@@ -193,7 +186,6 @@ Friend Class ManageSaleDocument
     ''' already be a SQL literal.
     ''' </summary>
     Friend Shared Function InsertSaleDocumentSummaryLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal stockInvID As Integer, ByVal logDateTime As String, ByVal isFromLastSaleDate As Integer, ByVal startDocDate As Date, ByVal endDocDate As Date, ByVal staffID As Integer) As Integer
-        Dim retInsertSaleDocumentSummaryLog As Integer
         Dim cmpFieldsCase1 As String
         Dim objRs As DataTable
         Dim newLogID As Integer
@@ -213,7 +205,7 @@ Friend Class ManageSaleDocument
 
         dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
 
-        Return retInsertSaleDocumentSummaryLog
+        Return 0
     End Function
 
     Friend Shared Function GetLastDocumentDateForGenerateSummarySaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal stockInvID As Integer) As Date
@@ -285,7 +277,6 @@ Friend Class ManageSaleDocument
     ''' into a new document.
     ''' </summary>
     Friend Shared Function CombineEachComputerSaleDocumentIntoOneShopSaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal headOrBranch As Integer, ByVal stockInvID As Integer, ByVal docDate As Date, ByVal staffID As Integer, ByVal posComID As Integer, ByVal updateDateTime As String) As Integer
-        Dim retCombineEachComputerSaleDocumentIntoOneShopSaleDocument As Integer
 
         Dim cmpFieldsCase1 As String
         Dim cmpFieldsCase2 As String
@@ -463,6 +454,6 @@ Friend Class ManageSaleDocument
         cmpFieldsCase1 = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
         dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
 
-        Return retCombineEachComputerSaleDocumentIntoOneShopSaleDocument
+        Return 0
     End Function
 End Class

@@ -174,13 +174,12 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                                                                     ByVal saleDocShopID As Integer, ByVal saleDocDetailID As Integer) As Integer
 
         Dim strSQL As String
-        Dim transferCount As Integer
 
         strSQL = "Insert INTO  SaleVoidDocumentOrderDetailLink" & _
                  "(TransactionID, ComputerID, OrderDetailID,  SaleDocID, SaleDocShopID, SaleDocDetailID) " & _
                  "VALUES(" & transID & ", " & comID & ", " & orderDetailID & ", " & saleDocID & ", " & saleDocShopID & ", " & saleDocDetailID & ")"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-        Return transferCount
+        Return 0
     End Function
 
     ''' <summary>
@@ -337,7 +336,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                                                 ByVal saleDocID As Integer, ByVal saleDocShopID As Integer, ByVal saleDocDetailID As Integer) As Integer
 
         Dim strSQL As String
-        Dim transferCount As Integer
 
         strSQL = "Update SaleVoidDocumentOrderDetailLink Set VoidDocID = " & voidDocID & _
                  ", VoidDocShopID = " & voidDocShopID & _
@@ -348,7 +346,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                     " AND SaleDocID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID & " AND SaleDocDetailID = " & saleDocDetailID
 
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
-        Return transferCount
+        Return 0
     End Function
 
 #End Region

@@ -218,7 +218,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 Call InsertSaleOrderDetailLink(dbUtil, objCnn, objTrans, rsTransData.Rows(tmpPos)("TransactionID"), rsTransData.Rows(tmpPos)("ComputerID"), rsTransData.Rows(tmpPos)("OrderDetailID"), docID, shopID, docDetailID)
 
                 'Keep string to insert ProductPricePerUnit for Taxi Receipt
-                rtProductID &= CStr(docDetailID) & ", "
+                rtProductID &= docDetailID & ", "
                 rtProductPricePerUnit = rtProductPricePerUnit & rsTransData.Rows(tmpPos)("MaterialID") & ", "
             End If
 

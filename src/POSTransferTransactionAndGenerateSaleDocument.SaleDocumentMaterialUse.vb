@@ -36,7 +36,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         For i = 0 To dt.Rows.Count
             ' With no rows there is nothing to delete, so the loop stops before the flush logic
             ' runs.
-            If dt.Rows.Count > 0 = False Then Exit For
+            If dt.Rows.Count = 0 Then Exit For
             If i = dt.Rows.Count Then
                 docAlreadyDelete = True
             Else
@@ -76,7 +76,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     ''' </summary>
     Private Shared Function CreateTransactionDetailForCalculateStockForSpecificTransactionForSaleDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal transID As Integer, ByVal comID As Integer, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal createOnlyOrderID As String, ByVal posComID As Integer, ByVal usingInvFromPrinter As Boolean) As Integer
         Dim str As String
-        Dim returnStr As String
 
         ' Table names carry posComID, so each calling computer works in its own temp tables.
         CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, True)
@@ -140,7 +139,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     ''' </summary>
     Private Shared Function CreateTransactionDetailForCalculateStockForOneDayOneShopForSaleDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal shopID As Integer, ByVal saleDate As Date, ByVal posComID As Integer, ByVal usingInvFromPrinter As Boolean) As Integer
         Dim str As String
-        Dim returnStr As String
 
         CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, True)
         str = " AND od.OrderStatusID <> 3 "
@@ -189,7 +187,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     ''' </summary>
     Private Shared Function CreateTransactionDetailForCalculateStockForNotCalculateStockYetForSaleDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal posComID As Integer, ByVal saleDate As Date, ByVal usingInvFromPrinter As Boolean) As Integer
         Dim str As String
-        Dim returnStr As String
 
         CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, True)
         str = " AND od.OrderStatusID <> 3 "

@@ -13,7 +13,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' before it runs.
         Call CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, False)
 
-        Dim result As Integer
         Dim strStmt As String
         ' Appended to every non-redeem query, including both halves of the UNION, so order details
         ' with OrderStatusID 3 never reach the temp table there. The redeem branch does not append
@@ -119,7 +118,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         'Cal transaction for call stock when close transaction get source from selectOrderDetailTemp table.
         Call UpdateStockInvInSelectOrderDetailTempByProductStockToInvSettingAndSaleModeProductLevelProperty(dbUtil, objCnn, posComID)
 
-        Return result
+        Return 0
     End Function
 
     ''' <summary>
@@ -131,7 +130,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     Private Shared Function CreateTransactionDetailForCalculateStockForOneDayOneShopForDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal shopID As Integer, ByVal receiptHeaderID As Integer, ByVal saleDate As Date, ByVal posComID As Integer, ByVal transStatusID As String, ByVal orderStatusID As String, ByVal usingInvFromPrinter As Boolean, ByVal isForRedeemTransaction As Boolean) As Integer
         Call CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, False)
 
-        Dim result As Integer
         Dim strStmt As String
         Dim strVoidOrder As String = " AND od.OrderStatusID <> 3 "
 
@@ -223,7 +221,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         'Cal transaction for call stock when close transaction get source from selectOrderDetailTemp table.
         Call UpdateStockInvInSelectOrderDetailTempByProductStockToInvSettingAndSaleModeProductLevelProperty(dbUtil, objCnn, posComID)
 
-        Return result
+        Return 0
     End Function
 
     ''' <summary>
@@ -234,7 +232,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     Private Shared Function CreateTransactionDetailForCalculateStockForNotCalculateStockYetForDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal transactionTableName As String, ByVal orderDetailTableName As String, ByVal receiptHeaderID As Integer, ByVal posComID As Integer, ByVal transStatusID As String, ByVal orderStatusID As String, ByVal saleDate As Date, ByVal usingInvFromPrinter As Boolean) As Integer
         Call CreateSelectOrderDetailTempTable(dbUtil, objCnn, posComID, False)
 
-        Dim result As Integer
         Dim strStmt As String
         Dim strVoidOrder As String = " AND od.OrderStatusID <> 3 "
 
@@ -300,7 +297,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         'Cal transaction for call stock when close transaction get source from selectOrderDetailTemp table.
         Call UpdateStockInvInSelectOrderDetailTempByProductStockToInvSettingAndSaleModeProductLevelProperty(dbUtil, objCnn, posComID)
 
-        Return result
+        Return 0
     End Function
 
     ''' <summary>
@@ -310,7 +307,6 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     ''' components are defined under, falling back to the minimum sale mode.
     ''' </summary>
     Private Shared Function CheckValidSaleModeForGenerateMaterialUseInSale(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal programPropertyList As List(Of pRoMiSeProgramProperty.ProgramPropertyFunction.ProgramProperty_Data), ByVal posComID As Integer) As Integer
-        Dim result As Integer
 
         Dim strStmt As String
         ' The table name carries posComID, so each computer keeps its own copy. Dropping it first
@@ -437,7 +433,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             Next
         End If
 
-        Return result
+        Return 0
     End Function
 
 
