@@ -6,22 +6,21 @@ Friend Class ManageSaleDocument
     ''' DocumentUDDID alone.
     ''' </summary>
     Friend Shared Function AddOrRetrieveDocumentIDDocShopID(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal headOrBranch As Integer, ByVal invID As Integer, ByVal docTypeID As Integer, ByVal docDate As Date, ByVal fromComID As Integer, ByVal staffID As Integer, ByVal docUpdateDateTime As String, ByRef docID As Integer, ByRef docShopID As Integer, ByVal isUseSaleDocumentFeature As Boolean, ByVal UDDIDFromMPOS As String) As Integer
-        Dim cmpFieldsCaseAlreadyReceivedSomeItems As String
+        Dim strSQL As String
         Dim objRs As DataTable
         ' This value and docUpdateDateTime are spliced into SQL without quotes, so each must
         ' already be a complete SQL literal.
         Dim formatedDate As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(docDate)
-        Dim cmpFieldsCaseAllNewItems As String
         If isUseSaleDocumentFeature = True Then
-            cmpFieldsCaseAlreadyReceivedSomeItems = "Select SaleDocumentID, SaleDocShopID From SaleDocumentFront Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND SaleFromComputerID = " & fromComID
+            strSQL = "Select SaleDocumentID, SaleDocShopID From SaleDocumentFront Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND SaleFromComputerID = " & fromComID
         Else
             If UDDIDFromMPOS = "" Then
-                cmpFieldsCaseAlreadyReceivedSomeItems = "Select DocumentID as SaleDocumentID, ShopID as SaleDocShopID From Document Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND FromInvID = " & fromComID
+                strSQL = "Select DocumentID as SaleDocumentID, ShopID as SaleDocShopID From Document Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND FromInvID = " & fromComID
             Else
-                cmpFieldsCaseAlreadyReceivedSomeItems = "Select DocumentID as SaleDocumentID, ShopID as SaleDocShopID From Document Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND DocumentUDDID = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(UDDIDFromMPOS) & "' "
+                strSQL = "Select DocumentID as SaleDocumentID, ShopID as SaleDocShopID From Document Where DocumentDate = " & formatedDate & " AND ProductLevelID = " & invID & " AND  DocumentTypeID = " & docTypeID & " AND DocumentUDDID = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(UDDIDFromMPOS) & "' "
             End If
         End If
-        objRs = dbUtil.List(cmpFieldsCaseAlreadyReceivedSomeItems, objCnn, objTrans)
+        objRs = dbUtil.List(strSQL, objCnn, objTrans)
         ' If several documents match, only the first row returned is used.
         If objRs.Rows.Count = 0 Then
             ' A new document's shop ID is the inventory ID.
@@ -39,8 +38,8 @@ Friend Class ManageSaleDocument
             docShopID = CInt(objRs.Rows(0).Item("SaleDocShopID"))
             ' An existing document is reused: only its update stamp and flags are rewritten, and
             ' its lines are kept.
-            cmpFieldsCaseAllNewItems = " Update Document Set UpdateDate = " & docUpdateDateTime & ", AlreadyExportToHQ = 1, IsUpdateDocDetail = 1  Where DocumentID = " & docID & " AND ShopID = " & docShopID
-            dbUtil.sqlExecute(cmpFieldsCaseAllNewItems, objCnn, objTrans)
+            strSQL = " Update Document Set UpdateDate = " & docUpdateDateTime & ", AlreadyExportToHQ = 1, IsUpdateDocDetail = 1  Where DocumentID = " & docID & " AND ShopID = " & docShopID
+            dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         End If
         Return 0
     End Function
@@ -50,7 +49,7 @@ Friend Class ManageSaleDocument
     ''' DocumentUDDID is added only when a UDDID is given.
     ''' </summary>
     Friend Shared Function InsertNewSaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal stockInvID As Integer, ByVal docTypeID As Integer, ByVal docYear As Integer, ByVal docMonth As Integer, ByVal docNumber As Integer, ByVal docDate As String, ByVal fromComID As Integer, ByVal staffID As Integer, ByVal updateDateTime As String, ByVal uddIDFromMPOS As String) As Integer
-        Dim cmpFieldsCase4 As String
+        Dim strSQL As String
         Dim additionFieldInFirstValue As String
         Dim additionValueInSecondValue As String
         If uddIDFromMPOS <> "" Then
@@ -60,9 +59,9 @@ Friend Class ManageSaleDocument
             additionFieldInFirstValue = ""
             additionValueInSecondValue = ""
         End If
-        cmpFieldsCase4 = "Insert INTO Document(DocumentID, ShopID, ProductLevelID, DocumentTypeID, DocumentYear, " & " DocumentMonth, DocumentNumber, DocumentDate, DocumentStatus, FromInvID, InputBy, UpdateBy, " & " ApproveBy, InsertDate, UpdateDate, AlreadyExportToHQ" & additionFieldInFirstValue & ") VALUES(" & docID & ", " & docShopID & "," & stockInvID & ", " & docTypeID & ", " & docYear & ", " & docMonth & ", " & docNumber & ", " & docDate & ", 2, " & fromComID & ", " & staffID & "," & staffID & "," & staffID & ", " & updateDateTime & ", " & updateDateTime & ", 1" & additionValueInSecondValue & ")"
+        strSQL = "Insert INTO Document(DocumentID, ShopID, ProductLevelID, DocumentTypeID, DocumentYear, " & " DocumentMonth, DocumentNumber, DocumentDate, DocumentStatus, FromInvID, InputBy, UpdateBy, " & " ApproveBy, InsertDate, UpdateDate, AlreadyExportToHQ" & additionFieldInFirstValue & ") VALUES(" & docID & ", " & docShopID & "," & stockInvID & ", " & docTypeID & ", " & docYear & ", " & docMonth & ", " & docNumber & ", " & docDate & ", 2, " & fromComID & ", " & staffID & "," & staffID & "," & staffID & ", " & updateDateTime & ", " & updateDateTime & ", 1" & additionValueInSecondValue & ")"
 
-        dbUtil.sqlExecute(cmpFieldsCase4, objCnn, objTrans)
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Return 0
     End Function
@@ -71,10 +70,10 @@ Friend Class ManageSaleDocument
     ''' Links a Document row to its computer so it can be found by date, shop, type and computer.
     ''' </summary>
     Friend Shared Function InsertNewSaleDocumentFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal stockInvID As Integer, ByVal docTypeID As Integer, ByVal docDate As String, ByVal fromComID As Integer) As Integer
-        Dim cmpFieldsCase1 As String
+        Dim strSQL As String
 
-        cmpFieldsCase1 = "Insert INTO SaleDocumentFront(SaleDocumentID, SaleDocShopID, ProductLevelID, DocumentTypeID, " & " DocumentDate, SaleFromComputerID) VALUES(" & docID & ", " & docShopID & "," & stockInvID & ", " & docTypeID & ", " & docDate & ", " & fromComID & " )"
-        dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
+        strSQL = "Insert INTO SaleDocumentFront(SaleDocumentID, SaleDocShopID, ProductLevelID, DocumentTypeID, " & " DocumentDate, SaleFromComputerID) VALUES(" & docID & ", " & docShopID & "," & stockInvID & ", " & docTypeID & ", " & docDate & ", " & fromComID & " )"
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Return 0
     End Function
@@ -84,39 +83,38 @@ Friend Class ManageSaleDocument
     ''' the stored counter, so each call uses up an ID.
     ''' </summary>
     Friend Shared Function GetSaleDocDetailID(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal saleDocID As Integer, ByVal saleDocShopID As Integer, ByVal isUseSaleDocumentFeature As Boolean) As Integer
-        Dim cmpFieldsCase1 As String
+        Dim strSQL As String
         Dim objRs As DataTable
         Dim docDetailID As Integer
         If isUseSaleDocumentFeature = True Then
             ' With the feature on, MaxSaleDocumentDetailID holds the last detail ID issued per
             ' document. Each call returns that value plus one and stores the new value. For
             ' example, a stored 7 returns 8 and stores 8.
-            cmpFieldsCase1 = "Select SaleDocDetailID From MaxSaleDocumentDetailID Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
-            objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
-            Dim cmpFieldsCase2 As String
+            strSQL = "Select SaleDocDetailID From MaxSaleDocumentDetailID Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
+            objRs = dbUtil.List(strSQL, objCnn, objTrans)
 
             ' No counter row yet. Seed it from the highest existing front line plus one, or from 1
             ' when the document has no front lines.
             If objRs.Rows.Count = 0 Then
-                cmpFieldsCase1 = "Select Max(SaleDocDetailID) as MaxDocDetail, Count(TransactionID) as RowCount From SaleDocDetailFront Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
-                objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
+                strSQL = "Select Max(SaleDocDetailID) as MaxDocDetail, Count(TransactionID) as RowCount From SaleDocDetailFront Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
+                objRs = dbUtil.List(strSQL, objCnn, objTrans)
                 If objRs.Rows(0).Item("RowCount") = 0 Then
                     docDetailID = 1
                 Else
                     docDetailID = CInt(objRs.Rows(0).Item("MaxDocDetail") + 1)
                 End If
-                cmpFieldsCase2 = "Insert INTO MaxSaleDocumentDetailID(SaleDocumentID, SaleDocShopID, SaleDocDetailID) VALUES(" & saleDocID & ", " & saleDocShopID & ", " & docDetailID & ")"
-                dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
+                strSQL = "Insert INTO MaxSaleDocumentDetailID(SaleDocumentID, SaleDocShopID, SaleDocDetailID) VALUES(" & saleDocID & ", " & saleDocShopID & ", " & docDetailID & ")"
+                dbUtil.sqlExecute(strSQL, objCnn, objTrans)
             Else
                 docDetailID = CInt(objRs.Rows(0).Item("SaleDocDetailID") + 1)
-                cmpFieldsCase2 = " Update MaxSaleDocumentDetailID Set SaleDocDetailID = " & docDetailID & " Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
-                dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
+                strSQL = " Update MaxSaleDocumentDetailID Set SaleDocDetailID = " & docDetailID & " Where SaleDocumentID = " & saleDocID & " AND SaleDocShopID = " & saleDocShopID
+                dbUtil.sqlExecute(strSQL, objCnn, objTrans)
             End If
         Else
             ' Without the feature, the next ID is the highest DocDetailID plus one. Max is NULL
             ' for a document with no lines, so the ID starts at 1.
-            cmpFieldsCase1 = "Select Max(DocDetailID) + 1 as NewID From DocDetail Where DocumentID = " & saleDocID & " AND ShopID = " & saleDocShopID
-            objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
+            strSQL = "Select Max(DocDetailID) + 1 as NewID From DocDetail Where DocumentID = " & saleDocID & " AND ShopID = " & saleDocShopID
+            objRs = dbUtil.List(strSQL, objCnn, objTrans)
             If IsDBNull(objRs.Rows(0).Item("NewID")) = False Then
                 docDetailID = CInt(objRs.Rows(0).Item("NewID"))
             Else
@@ -131,11 +129,11 @@ Friend Class ManageSaleDocument
     ''' point as the decimal separator, whatever the machine's culture.
     ''' </summary>
     Friend Shared Function InsertSaleDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, ByVal materialID As Integer, ByVal materialUnitSmallID As Integer, ByVal materialAmount As Decimal, ByVal unitName As String, ByVal unitSmallAmount As Decimal, ByVal unitID As Integer, ByVal pricePerUnit As Decimal, ByVal netPrice As Decimal) As Integer
-        Dim cmpFieldsCase2 As String
+        Dim strSQL As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
-        cmpFieldsCase2 = "Insert INTO DocDetail(DocumentID, ShopID, DocDetailID, ProductID, ProductUnit, ProductAmount, " & " UnitName, UnitSmallAmount, UnitID, ProductPricePerUnit, ProductNetPrice)VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & "," & unitID & "," & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ") "
-        dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
+        strSQL = "Insert INTO DocDetail(DocumentID, ShopID, DocDetailID, ProductID, ProductUnit, ProductAmount, " & " UnitName, UnitSmallAmount, UnitID, ProductPricePerUnit, ProductNetPrice)VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & "," & unitID & "," & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ") "
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         Return 0
     End Function
 
@@ -143,11 +141,11 @@ Friend Class ManageSaleDocument
     ''' materialUnitSmallID is written to the UnitID column here.
     ''' </summary>
     Friend Shared Function InsertSaleDocDetailFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, ByVal transID As Integer, ByVal transComID As Integer, ByVal orderDetailID As Integer, ByVal materialID As Integer, ByVal materialUnitSmallID As Integer, ByVal unitName As String, ByVal unitSmallAmount As Decimal, ByVal pricePerUnit As Decimal, ByVal netPrice As Decimal) As Integer
-        Dim cmpFieldsCase3 As String
+        Dim strSQL As String
         Dim reUnitName As String
         reUnitName = pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(unitName)
-        cmpFieldsCase3 = "Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID,  TransactionID, ComputerID, OrderDetailID, MaterialID, UseSmallAmount, UnitName,  UnitID, MaterialPricePerUnit, MaterialNetPrice) VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & transID & ", " & transComID & ", " & orderDetailID & ", " & materialID & ", " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & materialUnitSmallID & ", " & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
-        dbUtil.sqlExecute(cmpFieldsCase3, objCnn, objTrans)
+        strSQL = "Insert INTO SaleDocDetailFront(SaleDocumentID, SaleDocShopID, SaleDocDetailID,  TransactionID, ComputerID, OrderDetailID, MaterialID, UseSmallAmount, UnitName,  UnitID, MaterialPricePerUnit, MaterialNetPrice) VALUES (" & docID & ", " & docShopID & ", " & docDetailID & ", " & transID & ", " & transComID & ", " & orderDetailID & ", " & materialID & ", " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & reUnitName & "', " & materialUnitSmallID & ", " & pricePerUnit.ToString(Globalization.CultureInfo.InvariantCulture) & ", " & netPrice.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Return 0
     End Function
@@ -157,14 +155,13 @@ Friend Class ManageSaleDocument
     ''' list of IDs. Front lines are deleted only when the feature is on.
     ''' </summary>
     Friend Shared Function DeleteSaleDocDetailAndFront(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal strDocDetailID As String, ByVal isUseSaleDocumentFeature As Boolean) As Integer
-        Dim cmpFieldsCase1 As String
-        Dim cmpFieldsCase2 As String
-        cmpFieldsCase1 = "Delete From DocDetail Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND " & " DocDetailID IN (" & strDocDetailID & ")"
-        dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
+        Dim strSQL As String
+        strSQL = "Delete From DocDetail Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND " & " DocDetailID IN (" & strDocDetailID & ")"
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         If isUseSaleDocumentFeature = True Then
-            cmpFieldsCase2 = "Delete From SaleDocDetailFront Where SaleDocumentID = " & docID & " AND SaleDocShopID = " & docShopID & " AND " & " SaleDocDetailID IN (" & strDocDetailID & ")"
-            dbUtil.sqlExecute(cmpFieldsCase2, objCnn, objTrans)
+            strSQL = "Delete From SaleDocDetailFront Where SaleDocumentID = " & docID & " AND SaleDocShopID = " & docShopID & " AND " & " SaleDocDetailID IN (" & strDocDetailID & ")"
+            dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         End If
 
         Return 0
@@ -175,9 +172,9 @@ Friend Class ManageSaleDocument
     ''' ProductID changes. If no line matches, nothing is inserted.
     ''' </summary>
     Friend Shared Function UpdateSaleMaterialDocDetail(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal docID As Integer, ByVal docShopID As Integer, ByVal materialID As Integer, ByVal materialAmount As Decimal, ByVal unitSmallAmount As Decimal) As Integer
-        Dim cmpFieldsCaseAllTmpMat As String
-        cmpFieldsCaseAllTmpMat = " Update DocDetail  Set ProductAmount = ProductAmount + " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ",  " & " UnitSmallAmount = UnitSmallAmount + " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND  " & " ProductID = " & materialID
-        dbUtil.sqlExecute(cmpFieldsCaseAllTmpMat, objCnn, objTrans)
+        Dim strSQL As String
+        strSQL = " Update DocDetail  Set ProductAmount = ProductAmount + " & materialAmount.ToString(Globalization.CultureInfo.InvariantCulture) & ",  " & " UnitSmallAmount = UnitSmallAmount + " & unitSmallAmount.ToString(Globalization.CultureInfo.InvariantCulture) & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND  " & " ProductID = " & materialID
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         Return 0
     End Function
 
@@ -186,11 +183,11 @@ Friend Class ManageSaleDocument
     ''' already be a SQL literal.
     ''' </summary>
     Friend Shared Function InsertSaleDocumentSummaryLog(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal stockInvID As Integer, ByVal logDateTime As String, ByVal isFromLastSaleDate As Integer, ByVal startDocDate As Date, ByVal endDocDate As Date, ByVal staffID As Integer) As Integer
-        Dim cmpFieldsCase1 As String
+        Dim strSQL As String
         Dim objRs As DataTable
         Dim newLogID As Integer
-        cmpFieldsCase1 = "Select Max(LogID) + 1 as NewID From SaleDocumentSummaryLog Where StockInvID = " & stockInvID
-        objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
+        strSQL = "Select Max(LogID) + 1 as NewID From SaleDocumentSummaryLog Where StockInvID = " & stockInvID
+        objRs = dbUtil.List(strSQL, objCnn, objTrans)
         If objRs.Rows.Count = 0 Then
             newLogID = 1
         Else
@@ -201,16 +198,15 @@ Friend Class ManageSaleDocument
             End If
         End If
 
-        cmpFieldsCase1 = "Insert INTO SaleDocumentSummaryLog(LogID, StockInvID, LogDateTime, IsFromLastSaleDate, " & " StartDocumentDate, EndDocumentDate, StaffID) VALUES(" & newLogID & ", " & stockInvID & ", " & logDateTime & ", " & isFromLastSaleDate & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(startDocDate) & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(endDocDate) & ", " & staffID & " )"
+        strSQL = "Insert INTO SaleDocumentSummaryLog(LogID, StockInvID, LogDateTime, IsFromLastSaleDate, " & " StartDocumentDate, EndDocumentDate, StaffID) VALUES(" & newLogID & ", " & stockInvID & ", " & logDateTime & ", " & isFromLastSaleDate & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(startDocDate) & ", " & pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(endDocDate) & ", " & staffID & " )"
 
-        dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Return 0
     End Function
 
     Friend Shared Function GetLastDocumentDateForGenerateSummarySaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal stockInvID As Integer) As Date
-        Dim cmpFieldsCase1 As String
-        Dim cmpFieldsCase2 As String
+        Dim strSQL As String
         Dim objRs As DataTable
         Dim startDocDate As Date
         Dim isFindInLogTable As Boolean
@@ -219,8 +215,8 @@ Friend Class ManageSaleDocument
 
         ' Only the newest entry with IsFromLastSaleDate = 1 is used, and its LogDateTime, not its
         ' document dates, becomes the start.
-        cmpFieldsCase1 = "Select LogDateTime, StartDocumentDate, EndDocumentDate From SaleDocumentSummaryLog Where StockInvID = " & stockInvID & " AND IsFromLastSaleDate = 1 Order by LogDateTime DESC "
-        objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
+        strSQL = "Select LogDateTime, StartDocumentDate, EndDocumentDate From SaleDocumentSummaryLog Where StockInvID = " & stockInvID & " AND IsFromLastSaleDate = 1 Order by LogDateTime DESC "
+        objRs = dbUtil.List(strSQL, objCnn, objTrans)
         If objRs.Rows.Count = 0 Then
             isFindInLogTable = False
         Else
@@ -236,8 +232,8 @@ Friend Class ManageSaleDocument
         ' open/close-hour step below is skipped. With no front documents either, the start falls
         ' back to seven days before now.
         If isFindInLogTable = False Then
-            cmpFieldsCase1 = "Select DocumentDate From SaleDocumentFront Where ProductLevelID = " & stockInvID & " Order by DocumentDate "
-            objRs = dbUtil.List(cmpFieldsCase1, objCnn, objTrans)
+            strSQL = "Select DocumentDate From SaleDocumentFront Where ProductLevelID = " & stockInvID & " Order by DocumentDate "
+            objRs = dbUtil.List(strSQL, objCnn, objTrans)
             If objRs.Rows.Count = 0 Then
                 startDocDate = Now.AddDays(-7)
             Else
@@ -246,9 +242,9 @@ Friend Class ManageSaleDocument
 
         End If
 
-        cmpFieldsCase2 = "Select Distinct pl.OpenHour, pl.CloseHour From ComputerAccess ca, ProductLevel pl Where pl.ProductLevelID = ca.ProductLevelID AND ca.StockToInvID = " & stockInvID
+        strSQL = "Select Distinct pl.OpenHour, pl.CloseHour From ComputerAccess ca, ProductLevel pl Where pl.ProductLevelID = ca.ProductLevelID AND ca.StockToInvID = " & stockInvID
 
-        objRs = dbUtil.List(cmpFieldsCase2, objCnn, objTrans)
+        objRs = dbUtil.List(strSQL, objCnn, objTrans)
         ' Opening hours come from the first row only. If there is no row or a column is NULL,
         ' 08:00 and 22:00 today are used.
         If objRs.Rows.Count = 0 Then
@@ -278,12 +274,7 @@ Friend Class ManageSaleDocument
     ''' </summary>
     Friend Shared Function CombineEachComputerSaleDocumentIntoOneShopSaleDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal headOrBranch As Integer, ByVal stockInvID As Integer, ByVal docDate As Date, ByVal staffID As Integer, ByVal posComID As Integer, ByVal updateDateTime As String) As Integer
 
-        Dim cmpFieldsCase1 As String
-        Dim cmpFieldsCase2 As String
-        Dim cmpFieldsCase3 As String
-        Dim cmpFieldsCase4 As String
-        Dim cmpFieldsCase5 As String
-        Dim cmpFieldsCase6 As String
+        Dim strSQL As String
 
         Dim objRs As DataTable
         Dim objRsSaleDocHistory As DataTable
@@ -292,7 +283,7 @@ Friend Class ManageSaleDocument
         Dim saleDocumentID As Integer
         Dim oldShopID As Integer
         Dim shopID As Integer
-        Dim cantTouchThis As Boolean
+        Dim newShop As Boolean
         Dim hasHistoryDoc As Boolean
         Dim formatedDate As String
 
@@ -303,14 +294,14 @@ Friend Class ManageSaleDocument
         Dim docDetailID As Integer
         Dim j As Integer
         Dim docTypeID As Integer
-        Dim materialGroupLevels As String
+        Dim summaryDocTypeIDs As String
 
-        materialGroupLevels = "20,21"
+        summaryDocTypeIDs = "20,21"
         formatedDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateTimeForMySQL(docDate)
 
         ' History documents are read only to decide whether the history branches below are needed.
-        cmpFieldsCase3 = "Select * From SaleDocumentHistory Where DocumentTypeID IN (" & materialGroupLevels & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
-        objRsSaleDocHistory = dbUtil.List(cmpFieldsCase3, objCnn, objTrans)
+        strSQL = "Select * From SaleDocumentHistory Where DocumentTypeID IN (" & summaryDocTypeIDs & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
+        objRsSaleDocHistory = dbUtil.List(strSQL, objCnn, objTrans)
         If objRsSaleDocHistory.Rows.Count > 0 Then
             hasHistoryDoc = True
         Else
@@ -320,20 +311,20 @@ Friend Class ManageSaleDocument
         ' The temp table name carries posComID, so each terminal works in its own table. It is
         ' dropped first to clear rows left by an earlier run that stopped before the drop at the
         ' end. As a temporary table it commits nothing, so the caller's transaction stays whole.
-        cmpFieldsCase5 = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
-        dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
+        strSQL = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        cmpFieldsCase5 = "Create Temporary Table If Not Exists SelectEachComputerDocTemp" & posComID & " (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentTypeID int NOT NULL, " & " ProductLevelID int NOT NULL, FromComputerID int NOT NULL, IsFromFront tinyint); "
-        dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
+        strSQL = "Create Temporary Table If Not Exists SelectEachComputerDocTemp" & posComID & " (DocumentID int NOT NULL, ShopID int NOT NULL, DocumentTypeID int NOT NULL, " & " ProductLevelID int NOT NULL, FromComputerID int NOT NULL, IsFromFront tinyint); "
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-        cmpFieldsCase5 = "Insert INTO SelectEachComputerDocTemp" & posComID & "(DocumentID, ShopID, DocumentTypeID, " & " ProductLevelID, FromComputerID, IsFromFront) Select SaleDocumentID, SaleDocShopID, DocumentTypeID, ProductLevelID, SaleFromComputerID, 1 From SaleDocumentFront Where DocumentTypeID IN (" & materialGroupLevels & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
-        dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
+        strSQL = "Insert INTO SelectEachComputerDocTemp" & posComID & "(DocumentID, ShopID, DocumentTypeID, " & " ProductLevelID, FromComputerID, IsFromFront) Select SaleDocumentID, SaleDocShopID, DocumentTypeID, ProductLevelID, SaleFromComputerID, 1 From SaleDocumentFront Where DocumentTypeID IN (" & summaryDocTypeIDs & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         If hasHistoryDoc = True Then
             ' History documents go in with IsFromFront = 0. That is how the detail query picks
             ' SaleDocDetailHistory for them instead of SaleDocDetailFront.
-            cmpFieldsCase5 = "Insert INTO SelectEachComputerDocTemp" & posComID & "(DocumentID, ShopID, DocumentTypeID, " & " ProductLevelID, FromComputerID, IsFromFront) Select SaleDocumentID, SaleDocShopID, DocumentTypeID, ProductLevelID, SaleFromComputerID, 0 From SaleDocumentHistory Where DocumentTypeID IN (" & materialGroupLevels & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
-            dbUtil.sqlExecute(cmpFieldsCase5, objCnn, objTrans)
+            strSQL = "Insert INTO SelectEachComputerDocTemp" & posComID & "(DocumentID, ShopID, DocumentTypeID, " & " ProductLevelID, FromComputerID, IsFromFront) Select SaleDocumentID, SaleDocShopID, DocumentTypeID, ProductLevelID, SaleFromComputerID, 0 From SaleDocumentHistory Where DocumentTypeID IN (" & summaryDocTypeIDs & ") AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate
+            dbUtil.sqlExecute(strSQL, objCnn, objTrans)
         End If
 
         ' Each pass handles one document type, 20 and then 21.
@@ -345,8 +336,8 @@ Friend Class ManageSaleDocument
                     docTypeID = 21
             End Select
 
-            cmpFieldsCase2 = " Select DocumentID, ShopID From Document  Where DocumentTypeID = " & docTypeID & " AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate & " Order by ShopID "
-            objRs = dbUtil.List(cmpFieldsCase2, objCnn, objTrans)
+            strSQL = " Select DocumentID, ShopID From Document  Where DocumentTypeID = " & docTypeID & " AND ProductLevelID = " & stockInvID & " AND  DocumentDate = " & formatedDate & " Order by ShopID "
+            objRs = dbUtil.List(strSQL, objCnn, objTrans)
 
             Dim stringDocumentIDDeleteInClause As String
             stringDocumentIDDeleteInClause = ""
@@ -365,25 +356,25 @@ Friend Class ManageSaleDocument
                 End If
 
                 If k = objRs.Rows.Count Then
-                    cantTouchThis = True
+                    newShop = True
                 ElseIf oldShopID <> objRs.Rows(k).Item("ShopID") Then
-                    cantTouchThis = True
+                    newShop = True
                 Else
-                    cantTouchThis = False
+                    newShop = False
                 End If
 
                 ' This flush must run before oldShopID is moved to the new shop below, because the
                 ' deletes use oldShopID. A shop with an empty list is skipped, so no empty IN ( )
                 ' is sent.
-                If cantTouchThis = True And stringDocumentIDDeleteInClause <> "" Then
+                If newShop = True And stringDocumentIDDeleteInClause <> "" Then
                     ' Trims the trailing ", " left by the append below. For example, "12, 15, "
                     ' becomes "12, 15".
                     stringDocumentIDDeleteInClause = Mid(stringDocumentIDDeleteInClause, 1, Len(stringDocumentIDDeleteInClause) - 2)
-                    cmpFieldsCase4 = "Delete from DocDetail Where DocumentID In (" & stringDocumentIDDeleteInClause & ") AND ShopID = " & oldShopID
-                    dbUtil.sqlExecute(cmpFieldsCase4, objCnn, objTrans)
+                    strSQL = "Delete from DocDetail Where DocumentID In (" & stringDocumentIDDeleteInClause & ") AND ShopID = " & oldShopID
+                    dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
-                    cmpFieldsCase4 = "Delete from MaxSaleDocumentDetailID Where SaleDocumentID In (" & stringDocumentIDDeleteInClause & ") AND  SaleDocShopID = " & oldShopID
-                    dbUtil.sqlExecute(cmpFieldsCase4, objCnn, objTrans)
+                    strSQL = "Delete from MaxSaleDocumentDetailID Where SaleDocumentID In (" & stringDocumentIDDeleteInClause & ") AND  SaleDocShopID = " & oldShopID
+                    dbUtil.sqlExecute(strSQL, objCnn, objTrans)
                 End If
 
                 If k = objRs.Rows.Count Then
@@ -402,14 +393,14 @@ Friend Class ManageSaleDocument
 
             'Xet document sale summary tung may part front trong truong hop hien tai, chua bi hong may nao.
 
-            cmpFieldsCase6 = "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailFront sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 1 Group by sd.MaterialID, sd.UnitID, sd.UnitName "
+            strSQL = "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailFront sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 1 Group by sd.MaterialID, sd.UnitID, sd.UnitName "
 
             If hasHistoryDoc = True Then
-                cmpFieldsCase6 = "Select MaterialID, UnitID, UnitName, Sum(UseAmount) as UseAmount, Sum(NetPrice) as NetPrice From (" & cmpFieldsCase6 & " UNION ALL " & "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailHistory sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 0 Group by sd.MaterialID, sd.UnitID, sd.UnitName ) u Group by MaterialID, UnitID, UnitName "
+                strSQL = "Select MaterialID, UnitID, UnitName, Sum(UseAmount) as UseAmount, Sum(NetPrice) as NetPrice From (" & strSQL & " UNION ALL " & "Select sd.MaterialID, sd.UnitID, sd.UnitName, Sum(sd.UseSmallAmount) as UseAmount,  Sum(sd.MaterialNetPrice) as NetPrice From SelectEachComputerDocTemp" & posComID & " d, SaleDocDetailHistory sd Where d.DocumentID = sd.SaleDocumentID AND d.ShopID = sd.SaleDocShopID AND " & " d.DocumentTypeID = " & docTypeID & " AND d.IsFromFront = 0 Group by sd.MaterialID, sd.UnitID, sd.UnitName ) u Group by MaterialID, UnitID, UnitName "
             End If
 
-            cmpFieldsCase6 = cmpFieldsCase6 & " Order by MaterialID "
-            objRs = dbUtil.List(cmpFieldsCase6, objCnn, objTrans)
+            strSQL = strSQL & " Order by MaterialID "
+            objRs = dbUtil.List(strSQL, objCnn, objTrans)
 
             If objRs.Rows.Count > 0 Then
                 ' The shop summary is always stored under shop ID = stockInvID, with fromComID -1
@@ -451,8 +442,8 @@ Friend Class ManageSaleDocument
 
         ' The temp table is dropped only when the run reaches this point. Otherwise the drop at
         ' the start of the next run clears it.
-        cmpFieldsCase1 = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
-        dbUtil.sqlExecute(cmpFieldsCase1, objCnn, objTrans)
+        strSQL = "Drop Temporary Table If Exists SelectEachComputerDocTemp" & posComID & "; "
+        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         Return 0
     End Function
