@@ -197,7 +197,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Dim allColumnSQL As String
         Dim exceptColumn As String()
         Dim strSQL As String
-        Dim sql As String
+        Dim depositOrderIDList As String
 
         ' strStage is set before each step, so if a statement throws, the caller's strStage
         ' names the step that was running.
@@ -277,35 +277,35 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         strSQL = "Select OrderDetailID From OrderDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & " AND OrderStatusID < 0 "
         depositOrderDetail = dbUtil.List(strSQL, objCnn, dbTrans)
 
-        sql = ""
+        depositOrderIDList = ""
         For i = 0 To depositOrderDetail.Rows.Count - 1
-            sql = sql & depositOrderDetail.Rows(i)("OrderDetailID") & ", "
+            depositOrderIDList = depositOrderIDList & depositOrderDetail.Rows(i)("OrderDetailID") & ", "
         Next
 
         ' "-1" keeps the IN list from being empty, which MySQL rejects as a syntax error.
-        If sql = "" Then
-            sql = "-1"
-        Else : sql = Mid(sql, 1, Len(sql) - 2)
+        If depositOrderIDList = "" Then
+            depositOrderIDList = "-1"
+        Else : depositOrderIDList = Mid(depositOrderIDList, 1, Len(depositOrderIDList) - 2)
         End If
 
         strSQL = "Delete From OrderDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & _
-                 " AND OrderDetailID IN (" & sql & ") "
+                 " AND OrderDetailID IN (" & depositOrderIDList & ") "
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         strSQL = "Delete From OrderDiscountDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & _
-                 " AND OrderDetailID IN (" & sql & ") "
+                 " AND OrderDetailID IN (" & depositOrderIDList & ") "
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         strSQL = "Delete From OrderPromotionDiscountDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & _
-                 " AND OrderDetailID IN (" & sql & ") "
+                 " AND OrderDetailID IN (" & depositOrderIDList & ") "
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         strSQL = "Delete From OrderProductSetLinkDetailFront Where TransactionID = " & transID & " AND ComputerID = " & comID & _
-                 " AND OrderDetailID IN (" & sql & ") "
+                 " AND OrderDetailID IN (" & depositOrderIDList & ") "
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         strSQL = "Delete From OrderCommentLinkFront Where TransactionID = " & transID & " AND ComputerID = " & comID & _
-                 " AND OrderDetailID IN (" & sql & ") "
+                 " AND OrderDetailID IN (" & depositOrderIDList & ") "
         dbUtil.sqlExecute(strSQL, objCnn, dbTrans)
 
         ' Vouchers and other income are removed for the whole transaction, unlike the

@@ -162,8 +162,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Dim docID As Integer
         Dim docDetailID As Integer
         Dim shopID As Integer
-        Dim rtProductID As String
-        Dim rtProductPricePerUnit As String
+        Dim rtDocDetailID As String
+        Dim rtMaterialID As String
         Dim sql As String
         Dim saleDateStr As String
         Dim saleDateWhere As String
@@ -201,8 +201,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         rsTransData = dbUtil.List(sql, objCnn, objTrans)
 
         'Insert material
-        rtProductID = ""
-        rtProductPricePerUnit = ""
+        rtDocDetailID = ""
+        rtMaterialID = ""
         ' Each material row gets a fresh docDetailID, one DocDetail and one DocDetailFront.
         For tmpPos = 0 To rsTransData.Rows.Count - 1
             'Get docDetailID
@@ -218,21 +218,21 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 Call InsertSaleOrderDetailLink(dbUtil, objCnn, objTrans, rsTransData.Rows(tmpPos)("TransactionID"), rsTransData.Rows(tmpPos)("ComputerID"), rsTransData.Rows(tmpPos)("OrderDetailID"), docID, shopID, docDetailID)
 
                 'Keep string to insert ProductPricePerUnit for Taxi Receipt
-                rtProductID &= docDetailID & ", "
-                rtProductPricePerUnit = rtProductPricePerUnit & rsTransData.Rows(tmpPos)("MaterialID") & ", "
+                rtDocDetailID &= docDetailID & ", "
+                rtMaterialID = rtMaterialID & rsTransData.Rows(tmpPos)("MaterialID") & ", "
             End If
 
         Next tmpPos
 
         If Not isNormalReceipt Then
             ' Skipped when no rows were read, so the price call never gets empty lists.
-            If Trim(rtProductID) <> "" Then
+            If Trim(rtDocDetailID) <> "" Then
                 ' Removes the trailing ", " from both lists: "3, 4, " becomes "3, 4" and "101,
                 ' 205, " becomes "101, 205".
-                rtProductID = Mid(rtProductID, 1, Len(rtProductID) - 2)
-                rtProductPricePerUnit = Mid(rtProductPricePerUnit, 1, Len(rtProductPricePerUnit) - 2)
+                rtDocDetailID = Mid(rtDocDetailID, 1, Len(rtDocDetailID) - 2)
+                rtMaterialID = Mid(rtMaterialID, 1, Len(rtMaterialID) - 2)
 
-                Call InsertProductPricePerUnitIntoMaterialDocument(dbUtil, objCnn, objTrans, docID, shopID, rtProductID, stockInvID, rtProductPricePerUnit, saleDate, True)
+                Call InsertProductPricePerUnitIntoMaterialDocument(dbUtil, objCnn, objTrans, docID, shopID, rtDocDetailID, stockInvID, rtMaterialID, saleDate, True)
             End If
         End If
     End Sub
@@ -438,7 +438,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     Private Shared Function UpdateVoidDateInMaterialUseInSaleTempTable(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal posComID As Integer) As Integer
         Dim sql As String
         Dim rsTrans As DataTable
-        Dim rsProduct As DataTable
+        Dim rsShop As DataTable
         Dim i As Integer
         Dim compareShopID As Integer
         Dim openHour As Date
@@ -454,24 +454,24 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         For i = 0 To rsTrans.Rows.Count - 1
             If compareShopID <> rsTrans.Rows(i)("ShopID") Then
                 sql = "Select OpenHour, CloseHour From ProductLevel Where ProductLevelID = " & rsTrans.Rows(i)("ShopID")
-                rsProduct = dbUtil.List(sql, objCnn, objTrans)
+                rsShop = dbUtil.List(sql, objCnn, objTrans)
 
                 ' A missing shop row or null hours fall back to 08:00 and 22:00. Only hour and
                 ' minute are compared, so today's date on these values does not matter.
-                If rsProduct.Rows.Count = 0 Then
+                If rsShop.Rows.Count = 0 Then
                     openHour = New Date(Now.Year, Now.Month, Now.Day, 8, 0, 0)
                     closeHour = New Date(Now.Year, Now.Month, Now.Day, 22, 0, 0)
                 Else
                     'Get open hour
-                    If Not IsDBNull(rsProduct.Rows(0)("OpenHour")) Then
-                        openHour = rsProduct.Rows(0)("OpenHour")
+                    If Not IsDBNull(rsShop.Rows(0)("OpenHour")) Then
+                        openHour = rsShop.Rows(0)("OpenHour")
                     Else
                         openHour = New Date(Now.Year, Now.Month, Now.Day, 8, 0, 0)
                     End If
 
                     'Get close hour
-                    If Not IsDBNull(rsProduct.Rows(0)("CloseHour")) Then
-                        closeHour = rsProduct.Rows(0)("CloseHour")
+                    If Not IsDBNull(rsShop.Rows(0)("CloseHour")) Then
+                        closeHour = rsShop.Rows(0)("CloseHour")
                     Else
                         closeHour = New Date(Now.Year, Now.Month, Now.Day, 22, 0, 0)
                     End If

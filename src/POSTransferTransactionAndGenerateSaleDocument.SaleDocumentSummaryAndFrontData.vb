@@ -153,12 +153,12 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Else
             ReDim primaryKeyArr(-1)
         End If
-        Dim tableList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "OrderProcessDetail", primaryKeyArr)
+        Dim columnList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "OrderProcessDetail", primaryKeyArr)
 
         Dim sql As String
         If transID <> -1 And transComID <> -1 Then
-            sql = "INSERT INTO OrderProcessDetail(" & tableList & ", TransactionID, ComputerID) " & _
-               "SELECT " & tableList & ", " & transferTransID & ", " & transferTransComID & _
+            sql = "INSERT INTO OrderProcessDetail(" & columnList & ", TransactionID, ComputerID) " & _
+               "SELECT " & columnList & ", " & transferTransID & ", " & transferTransComID & _
                " FROM OrderProcessDetailFront " & _
                "Where TransactionID = " & transID & " AND ComputerID = " & transComID & " "
             ' transferOnlyOrderID is a comma-separated list of OrderDetailID values. An empty
@@ -167,8 +167,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                 sql &= " AND OrderDetailID IN (" & transferOnlyOrderID & ") "
             End If
         Else
-            sql = "INSERT INTO OrderProcessDetail(" & tableList & ") " & _
-               "SELECT " & tableList & " FROM OrderProcessDetailFront Where ProductLevelID = " & shopID & " AND OrderDate = " & saleDate
+            sql = "INSERT INTO OrderProcessDetail(" & columnList & ") " & _
+               "SELECT " & columnList & " FROM OrderProcessDetailFront Where ProductLevelID = " & shopID & " AND OrderDate = " & saleDate
         End If
         dbUtil.sqlExecute(sql, objCnn, objTrans)
         ' The delete uses the same filter as the insert, so the rows that were copied are the ones
@@ -191,13 +191,13 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         '===== EVoucherUseInfo
 
-        Dim tableList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_UseInfoFront", primaryKeyArr)
-        Dim tableListWithPrefix As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_UseInfoFront", "evf.", primaryKeyArr)
+        Dim columnList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_UseInfoFront", primaryKeyArr)
+        Dim columnListWithPrefix As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_UseInfoFront", "evf.", primaryKeyArr)
 
         ' The left join with ev.ComputerID IS NULL copies only vouchers not yet in the main table,
         ' so running this again for the same rows adds no duplicates.
-        Dim sql As String = "INSERT INTO EVoucher_UseInfo(" & tableList & ") " & _
-               "SELECT " & tableListWithPrefix & " FROM EVoucher_UseInfoFront evf LEFT OUTER JOIN EVoucher_UseInfo ev ON evf.TransactionID = ev.TransactionID AND  evf.ComputerID = ev.ComputerID AND evf.VoucherSerialNumber = ev.VoucherSerialNumber " & _
+        Dim sql As String = "INSERT INTO EVoucher_UseInfo(" & columnList & ") " & _
+               "SELECT " & columnListWithPrefix & " FROM EVoucher_UseInfoFront evf LEFT OUTER JOIN EVoucher_UseInfo ev ON evf.TransactionID = ev.TransactionID AND  evf.ComputerID = ev.ComputerID AND evf.VoucherSerialNumber = ev.VoucherSerialNumber " & _
                "Where evf.POS_ShopID = " & shopID & " AND evf.SaleDate <= " & saleDate & " AND ev.ComputerID IS NULL "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
@@ -208,11 +208,11 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         '===== EVoucherPurchaseVoucherDetail
 
-        tableList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_PurchaseVoucherDetail", primaryKeyArr)
-        tableListWithPrefix = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_PurchaseVoucherDetail", "epf.", primaryKeyArr)
+        columnList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_PurchaseVoucherDetail", primaryKeyArr)
+        columnListWithPrefix = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "EVoucher_PurchaseVoucherDetail", "epf.", primaryKeyArr)
 
-        sql = "INSERT INTO EVoucher_PurchaseVoucherDetail(" & tableList & ") " & _
-               "SELECT " & tableListWithPrefix & " FROM EVoucher_PurchaseVoucherDetailFront epf LEFT OUTER JOIN EVoucher_PurchaseVoucherDetail ep ON  epf.TransactionID = ep.TransactionID AND epf.ComputerID = ep.ComputerID AND epf.OrderDetailID = ep.OrderDetailID AND  epf.VoucherSerialNumber = ep.VoucherSerialNumber " & _
+        sql = "INSERT INTO EVoucher_PurchaseVoucherDetail(" & columnList & ") " & _
+               "SELECT " & columnListWithPrefix & " FROM EVoucher_PurchaseVoucherDetailFront epf LEFT OUTER JOIN EVoucher_PurchaseVoucherDetail ep ON  epf.TransactionID = ep.TransactionID AND epf.ComputerID = ep.ComputerID AND epf.OrderDetailID = ep.OrderDetailID AND  epf.VoucherSerialNumber = ep.VoucherSerialNumber " & _
                "Where epf.POS_ShopID = " & shopID & " AND epf.SaleDate <= " & saleDate & " AND ep.TransactionID IS NULL "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
@@ -220,8 +220,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         '===== Voucher_SyncLog
-        tableList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Voucher_SyncLog", primaryKeyArr)
-        tableListWithPrefix = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Voucher_SyncLog", "vf.", primaryKeyArr)
+        columnList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Voucher_SyncLog", primaryKeyArr)
+        columnListWithPrefix = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Voucher_SyncLog", "vf.", primaryKeyArr)
 
 
         sql = "Select * From Property "
@@ -257,8 +257,8 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
         ' Only rows with SyncStatus 1 are moved. The delete below uses the same filter, so other
         ' rows stay in front.
-        sql = "INSERT INTO Voucher_SyncLog(" & tableList & ") " & _
-               "SELECT " & tableListWithPrefix & " FROM Voucher_SyncLogFront vf LEFT OUTER JOIN Voucher_SyncLog v ON vf.LogUDID = v.LogUDID Where vf.ShopID = " & shopID & " AND vf.SyncStatus = 1 AND v.LogUDID Is NULL "
+        sql = "INSERT INTO Voucher_SyncLog(" & columnList & ") " & _
+               "SELECT " & columnListWithPrefix & " FROM Voucher_SyncLogFront vf LEFT OUTER JOIN Voucher_SyncLog v ON vf.LogUDID = v.LogUDID Where vf.ShopID = " & shopID & " AND vf.SyncStatus = 1 AND v.LogUDID Is NULL "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         sql = "Delete From Voucher_SyncLogFront  Where ShopID = " & shopID & " AND SyncStatus = 1 "
@@ -274,28 +274,28 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ReDim primaryKeyArr(-1)
 
         '===== KDS_OrderProcessHeader
-        Dim tableList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDS_OrderProcessHeader", primaryKeyArr)
+        Dim columnList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDS_OrderProcessHeader", primaryKeyArr)
 
         Dim sql As String
         ' All three tables are copied before any front rows are deleted. The header and detail
         ' tables filter on OrderDate, while KDSTransactionDetail filters on SaleDate.
-        sql = "INSERT INTO KDS_OrderProcessHeader(" & tableList & ") " & _
-               "SELECT " & tableList & " FROM KDS_OrderProcessHeaderFront " & _
+        sql = "INSERT INTO KDS_OrderProcessHeader(" & columnList & ") " & _
+               "SELECT " & columnList & " FROM KDS_OrderProcessHeaderFront " & _
                "Where ShopID = " & shopID & " AND OrderDate = " & saleDate
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         '===== KDS_OrderProcessDetail
-        tableList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDS_OrderProcessDetail", primaryKeyArr)
+        columnList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDS_OrderProcessDetail", primaryKeyArr)
 
-        sql = "INSERT INTO KDS_OrderProcessDetail(" & tableList & ") " & _
-               "SELECT " & tableList & " FROM KDS_OrderProcessDetailFront Where ShopID = " & shopID & " AND OrderDate = " & saleDate
+        sql = "INSERT INTO KDS_OrderProcessDetail(" & columnList & ") " & _
+               "SELECT " & columnList & " FROM KDS_OrderProcessDetailFront Where ShopID = " & shopID & " AND OrderDate = " & saleDate
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         '===== KDSTransactionDetail
-        tableList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDSTransactionDetail", primaryKeyArr)
+        columnList = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "KDSTransactionDetail", primaryKeyArr)
 
-        sql = "INSERT INTO KDSTransactionDetail(" & tableList & ") " & _
-               "SELECT " & tableList & " FROM KDSTransactionDetailFront Where ShopID = " & shopID & " AND SaleDate = " & saleDate
+        sql = "INSERT INTO KDSTransactionDetail(" & columnList & ") " & _
+               "SELECT " & columnList & " FROM KDSTransactionDetailFront Where ShopID = " & shopID & " AND SaleDate = " & saleDate
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
         '---------------------------------------------------------
@@ -319,11 +319,11 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Dim primaryKeyArr As String()
         ReDim primaryKeyArr(-1)
 
-        Dim tableList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Delivery_TransferOutTransaction", primaryKeyArr)
+        Dim columnList As String = POSGenerateDBSQL.GenerateAllColumnSQL(dbUtil, objCnn, objTrans, "Delivery_TransferOutTransaction", primaryKeyArr)
 
         Dim sql As String
-        sql = "INSERT INTO Delivery_TransferOutTransaction(" & tableList & ") " & _
-               "SELECT " & tableList & " FROM Delivery_TransferOutTransactionFront " & _
+        sql = "INSERT INTO Delivery_TransferOutTransaction(" & columnList & ") " & _
+               "SELECT " & columnList & " FROM Delivery_TransferOutTransactionFront " & _
                "Where TransactionID = " & transID & " AND ComputerID = " & transComID
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 

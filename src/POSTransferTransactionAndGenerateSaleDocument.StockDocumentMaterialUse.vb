@@ -19,28 +19,28 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' The table is dropped rather than emptied because its columns depend on isSummaryAmount.
         ' Old rows would otherwise be counted again. The posComID suffix gives each POS computer
         ' its own table.
-        Dim sqlStr_HavingClause As String = "Drop Table If Exists MaterialUseInSale" & posComID & "; "
-        dbUtil.sqlExecute(sqlStr_HavingClause, objCnn)
+        Dim sqlStr_CreateTable As String = "Drop Table If Exists MaterialUseInSale" & posComID & "; "
+        dbUtil.sqlExecute(sqlStr_CreateTable, objCnn)
 
-        sqlStr_HavingClause = "Create Table If Not Exists MaterialUseInSale" & posComID & " ("
+        sqlStr_CreateTable = "Create Table If Not Exists MaterialUseInSale" & posComID & " ("
         If isSummaryAmount = False Then
-            sqlStr_HavingClause = sqlStr_HavingClause & "TransactionID int NOT NULL, ComputerID int NOT NULL, OrderDetailID int NOT NULL, "
+            sqlStr_CreateTable = sqlStr_CreateTable & "TransactionID int NOT NULL, ComputerID int NOT NULL, OrderDetailID int NOT NULL, "
         End If
         ' The inserts below have no column list, so the Select lists must keep this exact column
         ' order.
-        sqlStr_HavingClause = sqlStr_HavingClause & "MaterialID int NOT NULL, UseAmount decimal(18,4), StockInvID int NOT NULL, SaleDate date NULL, CloseComputerID int NOT NULL); "
-        dbUtil.sqlExecute(sqlStr_HavingClause, objCnn)
+        sqlStr_CreateTable = sqlStr_CreateTable & "MaterialID int NOT NULL, UseAmount decimal(18,4), StockInvID int NOT NULL, SaleDate date NULL, CloseComputerID int NOT NULL); "
+        dbUtil.sqlExecute(sqlStr_CreateTable, objCnn)
 
 
-        Dim strLen As String
-        Dim strLen_G As String
+        Dim sqlStr_GroupKeys As String
+        Dim sqlStr_SelectKeys As String
 
         If isSummaryAmount = False Then
-            strLen_G = " od.TransactionID, od.ComputerID, od.OrderDetailID, "
-            strLen = " od.TransactionID, od.ComputerID, od.OrderDetailID, "
+            sqlStr_SelectKeys = " od.TransactionID, od.ComputerID, od.OrderDetailID, "
+            sqlStr_GroupKeys = " od.TransactionID, od.ComputerID, od.OrderDetailID, "
         Else
-            strLen_G = " "
-            strLen = " "
+            sqlStr_SelectKeys = " "
+            sqlStr_GroupKeys = " "
         End If
 
         Dim sqlStr_General As String
@@ -49,7 +49,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         ' 0.75. A ProductSetType of 1 only matches p.ProductSet -1; other types match equal
         ' values. Only component groups with SaleMode 1 that are valid on the sale date count, and
         ' a NULL EndDate means no end. Deleted materials are skipped.
-        sqlStr_General = "Insert INTO MaterialUseInSale" & posComID & " Select " & strLen_G &
+        sqlStr_General = "Insert INTO MaterialUseInSale" & posComID & " Select " & sqlStr_SelectKeys &
                          "pc.MaterialID, Sum(pc.MaterialAmount * od.Amount), od.StockInvID,  od.SaleDate, od.CloseComputerID " &
                          "From SelectOrderDetailTemp" & posComID & " od, ProductTempForValidSaleMode" & posComID & " p, PComponentGroup pg, ProductComponent pc,  Materials m " &
                          "Where od.ProductID = p.MainProductID AND od.SaleMode = p.MainSaleMode AND  " &
@@ -59,7 +59,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                                "pc.MaterialID = m.MaterialID AND m.Deleted = 0 AND  " &
                                "pg.StartDate <= od.SaleDate AND ((pg.EndDate IS NULL) OR (pg.EndDate >= od.SaleDate)) AND  " &
                                "((p.ProductSet IN (0,3,12,14,15,16,-4,-6,-16,-17, -1)) OR (p.ProductSet = 7 AND pg.SetGroupNo = -1)) " & _
-                         "Group by " & strLen & "pc.MaterialID, od.StockInvID, od.SaleDate, od.CloseComputerID "
+                         "Group by " & sqlStr_GroupKeys & "pc.MaterialID, od.StockInvID, od.SaleDate, od.CloseComputerID "
         dbUtil.sqlExecute(sqlStr_General, objCnn)
 
         ' Redeem transactions skip the unselected-component deduction.
@@ -67,12 +67,12 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
         Else
             ' Unselected components are added as negative amounts so they offset the usage above.
             ' ou.MaterialAmount is summed as stored, not multiplied by od.Amount.
-            sqlStr_General = "Insert INTO MaterialUseInSale" & posComID & " Select " & strLen_G &
+            sqlStr_General = "Insert INTO MaterialUseInSale" & posComID & " Select " & sqlStr_SelectKeys &
                              "ou.MaterialID, - Sum(ou.MaterialAmount), od.StockInvID, od.SaleDate, od.CloseComputerID " &
                              "From SelectOrderDetailTemp" & posComID & " od, OrderUnSelectComponent ou, Materials m " &
                              "Where od.OrderDetailID = ou.OrderDetailID AND od.TransactionID = ou.TransactionID AND  " &
                                    "od.ComputerID = ou.ComputerID AND ou.MaterialID = m.MaterialID AND m.Deleted = 0 " &
-                             "Group by " & strLen & "ou.MaterialID, od.StockInvID, od.SaleDate, od.CloseComputerID "
+                             "Group by " & sqlStr_GroupKeys & "ou.MaterialID, od.StockInvID, od.SaleDate, od.CloseComputerID "
             dbUtil.sqlExecute(sqlStr_General, objCnn)
 
         End If
@@ -236,7 +236,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
                      "Order by mus.TransactionID, mus.ComputerID, mus.OrderDetailID, mus.MaterialID "
             Dim dtb_MutipleMaterial As DataTable = dbUtil.List(sqlStr, objCnn, objTrans)
 
-            Dim allOrderList As String = ""
+            Dim allDocDetailList As String = ""
             Dim allOrderMaterialList As String = ""
 
             For j As Integer = 0 To dtb_MutipleMaterial.Rows.Count - 1
@@ -250,18 +250,18 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
 
                 ' Both lists grow in the same pass, so the n-th line ID pairs with the n-th
                 ' material ID. Material IDs can repeat across order details.
-                allOrderList = allOrderList & docDetailID & ", "
+                allDocDetailList = allDocDetailList & docDetailID & ", "
                 allOrderMaterialList &= dtb_MutipleMaterial.Rows(j)("MaterialID") & ", "
             Next
             ' Pricing is skipped when this group produced no lines.
-            If Trim(allOrderList) <> "" Then
+            If Trim(allDocDetailList) <> "" Then
                 ' This removes the trailing ", ", e.g. "12, 13, " becomes "12, 13".
-                allOrderList = Mid(allOrderList, 1, Len(allOrderList) - 2)
+                allDocDetailList = Mid(allDocDetailList, 1, Len(allDocDetailList) - 2)
                 allOrderMaterialList = Mid(allOrderMaterialList, 1, Len(allOrderMaterialList) - 2)
 
 
                 InsertProductPricePerUnitIntoMaterialDocument(dbUtil, objCnn, objTrans, docID, docDocShopID,
-                                                                  allOrderList, dtb_Order.Rows(k)("StockInvID"), allOrderMaterialList, dtb_Order.Rows(k)("SaleDate"), False)
+                                                                  allDocDetailList, dtb_Order.Rows(k)("StockInvID"), allOrderMaterialList, dtb_Order.Rows(k)("SaleDate"), False)
             End If
         Next
 

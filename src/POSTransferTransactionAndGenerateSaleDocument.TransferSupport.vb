@@ -143,7 +143,7 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
     Public Shared Function ClearExistSaleVoidOrderDetailLinkForThisTransaction(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal transID As Integer, ByVal comID As Integer, ByVal isUseSaleDocumentFeature As Boolean) As Integer
         Dim dt As DataTable
         Dim strSQL As String
-        Dim integrateOrderDeatailID As String
+        Dim integrateSaleDocDetailID As String
         Dim oldSaleDocID As Integer, oldSaleDocShopID As Integer
         Dim i As Integer
 
@@ -160,30 +160,30 @@ Partial Public Class POSTransferTransactionAndGenerateSaleDocument
             Exit Function
         End If
 
-        integrateOrderDeatailID = ""
+        integrateSaleDocDetailID = ""
         oldSaleDocID = dt.Rows(0).Item("SaleDocID")
         oldSaleDocShopID = dt.Rows(0).Item("SaleDocShopID")
         For i = 0 To dt.Rows.Count - 1
             If oldSaleDocID <> dt.Rows(i).Item("SaleDocID") Or oldSaleDocShopID <> dt.Rows(i).Item("SaleDocShopID") Then
-                If Trim(integrateOrderDeatailID) <> "" Then
+                If Trim(integrateSaleDocDetailID) <> "" Then
                     'do delete old sale document first
-                    integrateOrderDeatailID = Mid(integrateOrderDeatailID, 1, Len(integrateOrderDeatailID) - 2)
-                    Call ManageSaleDocument.DeleteSaleDocDetailAndFront(dbUtil, objCnn, objTrans, oldSaleDocID, oldSaleDocShopID, integrateOrderDeatailID, isUseSaleDocumentFeature)
+                    integrateSaleDocDetailID = Mid(integrateSaleDocDetailID, 1, Len(integrateSaleDocDetailID) - 2)
+                    Call ManageSaleDocument.DeleteSaleDocDetailAndFront(dbUtil, objCnn, objTrans, oldSaleDocID, oldSaleDocShopID, integrateSaleDocDetailID, isUseSaleDocumentFeature)
                 End If
 
-                integrateOrderDeatailID = ""
+                integrateSaleDocDetailID = ""
                 oldSaleDocID = dt.Rows(i).Item("SaleDocID")
                 oldSaleDocShopID = dt.Rows(i).Item("SaleDocShopID")
             End If
 
-            integrateOrderDeatailID = integrateOrderDeatailID & dt.Rows(i).Item("SaleDocDetailID") & ", "
+            integrateSaleDocDetailID = integrateSaleDocDetailID & dt.Rows(i).Item("SaleDocDetailID") & ", "
         Next
 
         ' Sends the last group, which the loop never sends because no further document follows it.
-        If Trim(integrateOrderDeatailID) <> "" Then
+        If Trim(integrateSaleDocDetailID) <> "" Then
             'do delete old sale document first
-            integrateOrderDeatailID = Mid(integrateOrderDeatailID, 1, Len(integrateOrderDeatailID) - 2)
-            Call ManageSaleDocument.DeleteSaleDocDetailAndFront(dbUtil, objCnn, objTrans, oldSaleDocID, oldSaleDocShopID, integrateOrderDeatailID, isUseSaleDocumentFeature)
+            integrateSaleDocDetailID = Mid(integrateSaleDocDetailID, 1, Len(integrateSaleDocDetailID) - 2)
+            Call ManageSaleDocument.DeleteSaleDocDetailAndFront(dbUtil, objCnn, objTrans, oldSaleDocID, oldSaleDocShopID, integrateSaleDocDetailID, isUseSaleDocumentFeature)
         End If
 
         'remain batch product which create in void transaction
