@@ -1,5 +1,5 @@
 ''' <summary>
-''' J2 to J9: the other moves from the Front tables to the permanent tables.
+''' The moves from the Front tables to the permanent tables other than a closed bill's transfer.
 ''' </summary>
 Public Class FrontTransferTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J21: answers from the database.
+''' Answers from the database.
 ''' </summary>
 Public Class LookupTests
 

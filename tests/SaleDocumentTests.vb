@@ -1,7 +1,7 @@
 Imports T = TransferTransAndGenSaleDoc.POSTransferTransactionAndGenerateSaleDocument
 
 ''' <summary>
-''' J15 to J19: sale documents from sales and voids, shop summaries and the move to history.
+''' Sale documents from sales and voids, shop summaries and the move to history.
 ''' </summary>
 Public Class SaleDocumentTests
 

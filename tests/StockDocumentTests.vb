@@ -1,7 +1,7 @@
 Imports T = TransferTransAndGenSaleDoc.POSTransferTransactionAndGenerateSaleDocument
 
 ''' <summary>
-''' J10 to J14 and J20: stock documents from sales and voids, their prices, their removal and the
+''' Stock documents from sales and voids, their prices, their removal and the
 ''' per-computer work tables.
 ''' </summary>
 Public Class StockDocumentTests

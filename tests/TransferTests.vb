@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1: TransferTransactionFromFrontToRealTable.
+''' The transfer of a closed bill: TransferTransactionFromFrontToRealTable.
 ''' </summary>
 Public Class TransferTests
 
